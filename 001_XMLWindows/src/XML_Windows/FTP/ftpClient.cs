@@ -1,0 +1,128 @@
+using FluentFTP;
+using System;
+using System.Collections.Generic;
+
+namespace XML_Windows.FTP
+{
+    public class ftpClient:iFtpClient
+    {
+        private string host;
+        private string user;
+        private string pass;
+        private int _port; 
+        
+        public ftpClient(string hostIP, int port, string userName, string password)
+        {
+            host = hostIP;
+            user = userName;
+            pass = password;
+            _port = port;
+        }
+
+        /// <summary>
+        /// Each call opens a fresh connection, and AutoConnect finds working connection settings
+        /// before returning.
+        /// </summary>
+        private FtpClient createClient()
+        {
+            FtpClient client = new FluentFTP.FtpClient(host, user, pass)
+            {
+                Port = _port
+            };
+
+            client.AutoConnect();
+
+            return client;
+        }
+
+        public void download(string remoteFile, string localFile)
+        {
+           
+        }
+
+        /// <summary>
+        /// Overwrite replaces any existing remote file of the same name. The connected client is
+        /// not disposed here.
+        /// </summary>
+        public void upload(string remoteFile, string localFile)
+        {
+            try
+            {
+
+                FluentFTP.FtpClient client = createClient();
+
+                using (System.IO.FileStream fileStream = System.IO.File.OpenRead(localFile))
+                {
+                    client.Upload(fileStream, remoteFile, FtpRemoteExists.Overwrite);
+                }
+            }
+            catch (Exception e)
+            {
+                throw e;
+            }
+        }
+
+        /// <summary>
+        /// Failures are only written to the console, so callers never see a delete error.
+        /// </summary>
+        public void delete(string deleteFile)
+        {
+            FtpClient client = createClient();
+
+            try
+            {
+                client.DeleteFile(deleteFile);
+            }
+            catch (Exception e)
+            {
+               
+                Console.WriteLine(e.ToString());
+            }
+        }
+
+        /// <summary>
+        /// Errors are swallowed the same way as in delete.
+        /// </summary>
+        public void createDirectory(string newDirectory)
+        {
+            FtpClient client = createClient();
+
+            try
+            {
+                client.CreateDirectory(newDirectory);
+            }
+
+            catch (Exception e)
+            {
+                Console.WriteLine(e.ToString());
+            }
+        }
+
+        /// <summary>
+        /// Only directory names are collected, and files and links are skipped. Errors from the
+        /// listing propagate to the caller.
+        /// </summary>
+        public List<string> getDirectory(string directory)
+        {
+            List<string> list = new List<string>();
+            FtpClient client = createClient();
+
+            try
+            {
+                foreach(var item in client.GetListing(directory))
+                {
+                    if(item.Type == FtpFileSystemObjectType.Directory)
+                    {
+                        list.Add(item.Name);
+                    }
+                }
+            }
+
+            catch (Exception e)
+            {
+                throw e;
+            }
+           return list;
+        }
+    }
+}

@@ -1,0 +1,13 @@
+Namespace Pinger
+''' <summary>
+''' There is no zero member, so a default EnumPingType is neither Sitemap nor Rss.
+''' </summary>
+Public Enum EnumPingType
+
+    Sitemap = 1
+
+    Rss = 2
+
+End Enum
+
+End Namespace
