@@ -232,6 +232,33 @@ Public Class Helpers
 
     End Function
 
+    ''' <summary>
+    ''' True when url (relative, or absolute) has the scheme, host and port of startUrl, so a
+    ''' redirect from http to https or from example.com to www.example.com is a change of domain.
+    ''' </summary>
+    Friend Shared Function isDomain(startUrl As String, url As String) As Boolean
+        Dim _Base As Uri = New Uri(startUrl)
+        Dim _url As Uri = New Uri(_Base, url)
+        Return String.Equals(_Base.GetLeftPart(UriPartial.Authority), _url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' True when url (relative, or absolute) is on the host of pageUrl, www ignored as geturl does.
+    ''' </summary>
+    Friend Shared Function isInthisSite2(pageUrl As String, url As String) As Boolean
+        Dim _Base As Uri = New Uri(pageUrl)
+        Dim _url As Uri = New Uri(_Base, url)
+        Return _Base.Authority.Replace("www.", "").ToLower = _url.Authority.Replace("www.", "").ToLower
+    End Function
+
+    ''' <summary>
+    ''' A relative url is in the site; an absolute one must match the map's RootRegEx.
+    ''' </summary>
+    Friend Shared Function isInthisSite(rootRegEx As String, url As String) As Boolean
+        If isAbsoluteUrl(url) = False Then Return True
+        Return Regex.IsMatch(url, rootRegEx, RegexOptions.IgnoreCase)
+    End Function
+
     Friend Shared Function isAbsoluteUrl(Url As String) As Boolean
         Url = Uri.EscapeUriString(Url)
         Return Uri.IsWellFormedUriString(Url, UriKind.Absolute)

@@ -18,6 +18,7 @@ Namespace Indexer
             Name = "FREE"
             MaxUrlsToProcess = 250
             MaxUrlsToSpider = 1000
+            MaxUrls = 1000
         End Sub
 
         Public Property Name As String
@@ -25,6 +26,8 @@ Namespace Indexer
         Public Property MaxUrlsToSpider As Long
         Public Property MaxSitesMonth As Integer
         Public Property MaxSpidersMonth As Integer
+        Public Property ExternalUrls As Boolean
+        Public Property MaxUrls As Long
 
         Public ReadOnly Property isFree As Boolean
             Get

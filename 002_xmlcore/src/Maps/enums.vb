@@ -9,6 +9,8 @@ Public Enum EnumImagesInclude
     TitleOrAltTag = 3
     TitleAndAltTag = 4
     AllImages = 5
+    DoNotIndex = 0
+    None = 0
 End Enum
 ''' <summary>
 ''' NoDate is 0 and is the default value.
@@ -18,6 +20,9 @@ Public Enum EnumModifiedDate
     ServerDate = 1
     TodaysDate = 2
     CustomDate = 3
+    LastMod = 3
+    ModifiedDate = 1
+    TodylsDdate = 2
 End Enum
 
 End Namespace

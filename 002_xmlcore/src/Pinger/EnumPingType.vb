@@ -8,6 +8,10 @@ Public Enum EnumPingType
 
     Rss = 2
 
+    HTTP_GCSE = 1
+
+    XML_RPC = 2
+
 End Enum
 
 End Namespace

@@ -44,6 +44,8 @@ Namespace Url
     Public Enum UrlTypeId
         Page = 1
         Image = 2
+        ExternalPage = 3
+        HTML = 1
     End Enum
 
 End Namespace

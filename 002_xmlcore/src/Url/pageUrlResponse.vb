@@ -10,6 +10,10 @@ Public Class pageUrlResponse
     Inherits BasicLink
     Implements iUrl
 
+    Public Enum HttpStatusCodeEnum
+        OK = 200
+    End Enum
+
     Public Property Url As String = "" Implements iUrl.Url
     Public Property pageId As Guid
     Public Property contentType As String = ""

@@ -1,4 +1,3 @@
-Imports xml.core
 Imports System.Data.Common
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports xml.core.data
