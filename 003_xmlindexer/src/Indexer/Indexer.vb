@@ -75,7 +75,9 @@ Namespace Indexer
 
             If page.isRedirect Then AddUrl(page.RedirectUrl, page, xml.core.Url.UrlTypeId.HTML, "", "")
             For Each child As String In page.ChildUrls
-                AddUrl(child, page, xml.core.Url.UrlTypeId.HTML, "", "")
+                ' A meta refresh or canonical target may be relative to the page.
+                Dim childUri As Uri = Nothing
+                If Uri.TryCreate(New Uri(page.PageUrlAbsolute), child, childUri) Then AddUrl(childUri.AbsoluteUri, page, xml.core.Url.UrlTypeId.HTML, "", "")
             Next
             For Each img As xml.core.Url.MapUrl In page.Images
                 AddUrl(_map.Domain & img.PageUrl, page, xml.core.Url.UrlTypeId.Image, img.PageTitle, img.PageDescription)
