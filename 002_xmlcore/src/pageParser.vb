@@ -121,6 +121,9 @@ Public Class pageParser
                 Await extracthTags()
                 Await ExtractMetaDataAync()
                 Await ExtractRobotsTag()
+                GetCanonicalUrl()
+                Await ExtractEmails()
+                Await ExtractPhoneNumbers()
 
                 Await ExtractMetaRefreshUrl()
 

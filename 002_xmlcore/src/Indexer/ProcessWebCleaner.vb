@@ -47,14 +47,9 @@ Public Class ProcessWebCleaner
                 Next
             End If
 
-            For i As Integer = page.links.Count - 1 To 0 Step -1
-                Dim m As Url.htmllink = page.links(i)
-                ' Links with a code of 200 or below, including zero, are dropped; only codes above
-                ' 200 are kept.
-                If m.responseCode <= 200 Then
-                    page.links.TryTake(m)
-                End If
-            Next
+            ' Links with a code of 200 or below, including zero, are dropped; only codes above
+            ' 200 are kept.
+            page.links = New Concurrent.ConcurrentBag(Of Url.htmllink)(page.links.Where(Function(m) m.responseCode > 200))
 
         Catch ex As Exception
 

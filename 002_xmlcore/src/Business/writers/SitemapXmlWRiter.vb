@@ -177,7 +177,7 @@ Public Class SitemapXmlWRiter
                     ' Title falls back from the user title to the page title, then to the alt
                     ' text.
                     Dim s As String = image.userTitle
-                    If s.Length = 0 Then
+                    If String.IsNullOrEmpty(s) Then
                         s = image.title
                     End If
                     If s.Length = 0 Then
@@ -191,7 +191,7 @@ Public Class SitemapXmlWRiter
                     ' Caption falls back from the user alt text to the page alt text.
                     s = image.userAlt
 
-                    If s.Length = 0 Then
+                    If String.IsNullOrEmpty(s) Then
                         s = image.alt
                     End If
 
@@ -200,7 +200,7 @@ Public Class SitemapXmlWRiter
                     End If
 
                     s = image.userLocation
-                    If s.Length = 0 Then
+                    If String.IsNullOrEmpty(s) Then
                         s = image.Location
                     End If
 
