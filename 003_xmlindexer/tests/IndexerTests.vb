@@ -20,7 +20,7 @@ Public Class IndexerTests
             site.Add("/", "<html><head><title>Home</title></head><body><a href=""/a.html"">a</a><a href=""/missing.html"">m</a><a href=""/old.html"">o</a><a href=""" & outside.Root & "x.html"">x</a><img src=""/logo.png"" alt=""Logo""></body></html>")
             site.Add("/a.html", "<html><head><title>A</title></head><body><a href=""/"">home</a></body></html>")
             site.Redirect("/old.html", "/new.html")
-            site.Add("/new.html", "<html><head><title>New</title></head><body></body></html>")
+            site.Add("/new.html", "<html><head><title>New</title><meta http-equiv=""refresh"" content=""0; url=/a.html""></head><body></body></html>")
             site.Add("/logo.png", New Byte() {1, 2, 3}, 200, "image/png")
             outside.Add("/x.html", "<html><body>outside</body></html>")
             Dim map As New MapSettings With {.StartUrl = site.Root.TrimEnd("/"c), .ImagesInclude = EnumImagesInclude.AllImages, .MaxThreads = 3, .ProcessExternalUrls = True}
@@ -50,6 +50,7 @@ Public Class IndexerTests
                          home.ChildUrlIds.Select(Function(id) idx.AllUrlsForSaving(id).PageUrl).OrderBy(Function(s) s))
             Assert.Equal({home.UrlId}, ByPath(idx, "/a.html").ChildUrlIds)
             Assert.Equal({ByPath(idx, "/new.html").UrlId}, ByPath(idx, "/old.html").ChildUrlIds)
+            Assert.Equal({ByPath(idx, "/a.html").UrlId}, ByPath(idx, "/new.html").ChildUrlIds)
             Assert.Contains(idx.log, Function(l) l.url = "/" And l.message.StartsWith("Connection : Okay"))
             Assert.Contains(idx.log, Function(l) l.url = "/old.html" And l.message = "Redirect : " & site.Root & "new.html")
             Assert.Contains(idx.log, Function(l) l.url = "/missing.html" And l.state = xml.core.logItemState.error)
