@@ -7,8 +7,7 @@ using System.Text;
 using System.Web;
 using System.Xml;
 using xml.core;
-using xml.core.Base;
-using static xml.core.Pinger;
+using xml.core.Pinger;
 
 public class PingController
 {

@@ -6,6 +6,7 @@ using System.IO;
 using xml.core;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using xml.indexer.Connection;
+using XML_Windows.data;
 
 namespace XML_Windows
 {

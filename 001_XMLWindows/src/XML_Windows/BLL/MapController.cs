@@ -7,7 +7,7 @@ namespace XML_Windows.BLL
 {
     class MapController
     {
-        DAL dal = new DAL();
+        data.DAL dal = new data.DAL();
 
 
         public void UpdateLastIndexed(string USerId, long MapId)

@@ -6,8 +6,6 @@ using xml.core.lorvotiaLegacy.data;
 using xml.core.Url;
 using System.Security.Cryptography;
 using System.Net.Http;
-using xml.core.interfaces;
-using xml.core.Internet;
 using Newtonsoft.Json;
 using xml.core.Maps;
 using System.Xml.Serialization;
@@ -606,7 +604,7 @@ namespace XML_Windows.data
             db.addInParameter(cmd, "@SessionGuid", System.Data.DbType.String, sessionGUId);
             db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
             db.addInParameter(cmd, "@UrlId", System.Data.DbType.String, Url.pageId);
-            db.addInParameter(cmd, "@pageUrl", System.Data.DbType.String, Url.url);
+            db.addInParameter(cmd, "@pageUrl", System.Data.DbType.String, Url.Url);
             db.addInParameter(cmd, "@UrlTypeId", System.Data.DbType.Int64, Url.Type);
             db.addInParameter(cmd, "@isSitemap", System.Data.DbType.Boolean, Url.sitemap);
             db.addInParameter(cmd, "@isInternal", System.Data.DbType.Boolean, Url.isInternal);
@@ -748,7 +746,7 @@ namespace XML_Windows.data
             db.addInParameter(cmd, "@SessionGuid", System.Data.DbType.String, SessionGuid);
             db.addInParameter(cmd, "@CreatingSession", System.Data.DbType.String, SessionGuid);
             db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, mapId);
-            db.addInParameter(cmd, "@Url", System.Data.DbType.String, image.url);
+            db.addInParameter(cmd, "@Url", System.Data.DbType.String, image.Url);
             db.addInParameter(cmd, "@Title", System.Data.DbType.String, image.title);
             db.addInParameter(cmd, "@Alt", System.Data.DbType.String, image.alt);
             db.addInParameter(cmd, "@ResponseCode", System.Data.DbType.Int32, image.responseCode);
@@ -1036,7 +1034,7 @@ namespace XML_Windows.data
             };
            
 
-            image.url = rd["url"].ToString();
+            image.Url = rd["url"].ToString();
 
             return image;
         }
