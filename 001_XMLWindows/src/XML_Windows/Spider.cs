@@ -47,6 +47,7 @@ namespace XML_Windows
 
         private void btnSpider_Click(object sender, EventArgs e)
         {
+            cancelled = false;
             btnSpider.Enabled = false;
             btnCancel.Enabled = true;
 
