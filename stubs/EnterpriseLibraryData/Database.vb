@@ -103,7 +103,10 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
 
         Private Function AddParameter(command As DbCommand, name As String, dbType As DbType) As DbParameter
             Dim p As DbParameter = command.CreateParameter()
-            p.ParameterName = name
+            ' Parameter names bind regardless of case, as the program's SQL expects: the name takes
+            ' the spelling that the command text uses.
+            Dim used As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(command.CommandText, Text.RegularExpressions.Regex.Escape(name) & "\b", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            p.ParameterName = If(used.Success, used.Value, name)
             p.DbType = dbType
             p.Direction = ParameterDirection.Input
             command.Parameters.Add(p)

@@ -94,7 +94,7 @@ Namespace Maps.Data
 
             Dim c As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(c, "@date", DbType.DateTime, DateTime.Now)
-            db.AddInParameter(c, "@MapID", DbType.Int64, MapId)
+            db.AddInParameter(c, "@MapId", DbType.Int64, MapId)
             db.AddInParameter(c, "@UserId", DbType.String, UserId)
 
 
