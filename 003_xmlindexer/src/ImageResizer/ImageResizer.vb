@@ -73,7 +73,7 @@ Namespace ImageResizer
 
             grDest = Graphics.FromImage(imgOut)
 
-            Dim ImageName As String = Path.GetDirectoryName(DestinationFile) & "\" & Path.GetFileNameWithoutExtension(DestinationFile)
+            Dim ImageName As String = Path.GetDirectoryName(DestinationFile) & Path.DirectorySeparatorChar & Path.GetFileNameWithoutExtension(DestinationFile)
             Dim ImageExen As String = ".jpg"
 
             Dim srcRect As Rectangle
