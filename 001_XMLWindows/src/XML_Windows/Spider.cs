@@ -7,11 +7,7 @@ using xml.core;
 using xml.core.Indexer;
 using xml.core.Url;
 using xml.core.Maps;
-using xml.core.IO;
-using xml.core.Helpers;
-using xml.core.MapWriters.HtmlSiteMap2;
 using xml.indexer;
-using xml.indexer.IO;
 using xml.indexer.Maps;
 using xml.indexer.MapWriters;
 using xml.indexer.Indexer;
@@ -51,6 +47,7 @@ namespace XML_Windows
 
         private void btnSpider_Click(object sender, EventArgs e)
         {
+            cancelled = false;
             btnSpider.Enabled = false;
             btnCancel.Enabled = true;
 
