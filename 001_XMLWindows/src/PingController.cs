@@ -172,7 +172,7 @@ public class PingController
             {
                 case "flerror":
                     x = n.SelectSingleNode("value/boolean");
-                    _ = bool.TryParse(x.InnerText, out Error1);
+                    if (!bool.TryParse(x.InnerText, out Error1)) Error1 = x.InnerText.Trim() == "1";
                     break;
                 case "message":
                     x = n.SelectSingleNode("value");
