@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-dotnet build crawler.slnx -nologo -v q
+dotnet build crawler.slnx -nologo -v q -clp:ErrorsOnly
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 tests=(002_xmlcore/tests/bin/Debug/net48/xml.core.Tests.dll 003_xmlindexer/tests/bin/Debug/net48/xml.indexer.Tests.dll)
