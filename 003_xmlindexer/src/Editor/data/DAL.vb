@@ -53,7 +53,7 @@ Namespace Editor.data
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@SessionGuid", DbType.String, SessionGuid)
-            db.AddInParameter(cmd, "@MapId", DbType.Int64, mapId)
+            db.AddInParameter(cmd, "@Mapid", DbType.Int64, mapId)
 
             db.AddInParameter(cmd, "@Parent", DbType.String, parent)
             db.AddInParameter(cmd, "@Child", DbType.String, child)
@@ -148,7 +148,7 @@ Namespace Editor.data
 
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            db.AddInParameter(cmd, "@MapID", DbType.Int64, MapId)
+            db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
 
             Dim ls As New List(Of core.Url.MapUrl)
             Using reader As IDataReader = db.ExecuteReader(cmd)
@@ -191,7 +191,7 @@ Namespace Editor.data
                 db.AddInParameter(cmd, "@SessionGuid", DbType.String, sessionGUId)
                 db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
                 db.AddInParameter(cmd, "@UrlId", DbType.String, .UrlId)
-                db.AddInParameter(cmd, "@PageUrl", DbType.String, .PageUrl)
+                db.AddInParameter(cmd, "@pageUrl", DbType.String, .PageUrl)
                 db.AddInParameter(cmd, "@UrlTypeId", DbType.Int64, .UrlTypeId)
 
                 If Not String.IsNullOrEmpty(.DateModified) Then
@@ -387,7 +387,7 @@ Namespace Editor.data
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@MapID", DbType.Int16, MapID)
-            db.AddInParameter(cmd, "@ParentId", DbType.String, ParentId)
+            db.AddInParameter(cmd, "@ParentID", DbType.String, ParentId)
 
             Dim dt As New DataTable
             Using reader = db.ExecuteReader(cmd)
@@ -522,7 +522,7 @@ Namespace Editor.data
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
 
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            db.AddInParameter(cmd, "@MapID", DbType.Int64, MapId)
+            db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
 
             Dim s As New Dictionary(Of Guid, core.Url.MapUrl)
             Using reader As IDataReader = db.ExecuteReader(cmd)

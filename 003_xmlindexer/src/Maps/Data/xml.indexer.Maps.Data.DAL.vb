@@ -94,7 +94,7 @@ Namespace Maps.Data
 
             Dim c As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(c, "@date", DbType.DateTime, DateTime.Now)
-            db.AddInParameter(c, "@MapID", DbType.Int64, MapId)
+            db.AddInParameter(c, "@MapId", DbType.Int64, MapId)
             db.AddInParameter(c, "@UserId", DbType.String, UserId)
 
 
@@ -206,7 +206,7 @@ Namespace Maps.Data
 
             Dim db = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sSQL)
-            db.AddInParameter(cmd, "@MapID", DbType.Int64, MapId)
+            db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
             db.AddInParameter(cmd, "@UserId", DbType.String, UserId)
 
             Return db.ExecuteNonQuery(cmd) <> 0
@@ -236,7 +236,7 @@ Namespace Maps.Data
             db.AddInParameter(cmd, "@MapName", DbType.String, Map.MapName)
             db.AddInParameter(cmd, "@Root", DbType.String, Map.StartUrl)
 
-            db.AddInParameter(cmd, "@settings", DbType.String, strjson)
+            db.AddInParameter(cmd, "@Settings", DbType.String, strjson)
             db.AddInParameter(cmd, "@date", DbType.DateTime, DateTime.Now)
             db.AddInParameter(cmd, "@MapId", DbType.Int64, Map.MapId)
             db.AddInParameter(cmd, "@UserId", DbType.String, UserId.ToString)
