@@ -555,7 +555,7 @@ Namespace Editor.data
             Using reader As IDataReader = db.ExecuteReader(cmd)
 
                 While reader.Read()
-                    s.Add(New KeyValuePair(Of Guid, Guid)(reader("parent"), reader("child")))
+                    s.Add(New KeyValuePair(Of Guid, Guid)(New Guid(reader("parent").ToString), New Guid(reader("child").ToString)))
                 End While
             End Using
             Return s
