@@ -254,7 +254,7 @@ Public Class Helpers
     ''' <summary>
     ''' A relative url is in the site; an absolute one must match the map's RootRegEx.
     ''' </summary>
-    Friend Shared Function isInthisSite(rootRegEx As String, url As String) As Boolean
+    Public Shared Function isInthisSite(rootRegEx As String, url As String) As Boolean
         If isAbsoluteUrl(url) = False Then Return True
         Return Regex.IsMatch(url, rootRegEx, RegexOptions.IgnoreCase)
     End Function

@@ -102,7 +102,7 @@ Namespace Indexer
             ' A bare "http://host" becomes "http://host/", as links to the home page are written.
             url = uri.AbsoluteUri
 
-            Dim inSite As Boolean = Text.RegularExpressions.Regex.IsMatch(url, _map.RootRegEx, Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim inSite As Boolean = xml.core.Helpers.isInthisSite(_map.RootRegEx, url)
             If Not inSite Then
                 If Not (_map.ProcessExternalUrls And _map.usageProfile.ExternalUrls) Then Return
                 type = xml.core.Url.UrlTypeId.ExternalPage
