@@ -84,6 +84,7 @@ namespace XML_Windows.Tests
         }
 
         static readonly XNamespace Sm = "http://www.sitemaps.org/schemas/sitemap/0.9";
+        static readonly XNamespace Img = "http://www.google.com/schemas/sitemap-image/1.1";
 
         static XElement UrlEntry(string output, string loc)
         {
@@ -199,10 +200,43 @@ namespace XML_Windows.Tests
                 Assert.Contains(map.Domain + At(site, "a.html"), File.ReadAllText(output + "rss.xml"));
                 Assert.Contains(At(site, "b.html"), File.ReadAllText(output + "log.htm"));
                 Assert.Contains("<td rowspan=1>" + At(site, "") + "</td><td>" + At(site, "missing.html") + "</td><td>404</td>", File.ReadAllText(output + "errors.htm"));
-                XNamespace img = "http://www.google.com/schemas/sitemap-image/1.1";
-                Assert.Equal(map.Domain + At(site, "logo.png"), (string)UrlEntry(output, locs[0]).Element(img + "image").Element(img + "loc"));
+                Assert.Equal(map.Domain + At(site, "logo.png"), (string)UrlEntry(output, locs[0]).Element(Img + "image").Element(Img + "loc"));
                 using (var zip = new ICSharpCode.SharpZipLib.Zip.ZipFile(output + "sitemaps.zip"))
                     Assert.Equal(files.Length - 1, (int)zip.Count);
+            }
+        }
+
+        [Fact]
+        public void AnotherMapsCrawlLeavesTheFirstMapsFilesWhole()
+        {
+            using (var site = Site())
+            using (var other = Site())
+            {
+                MapSettings map = NewMap(site.Root);
+                Spider(map);
+                Spider(NewMap(other.Root));
+
+                string output = WriteAll(map);
+                Assert.NotNull(UrlEntry(output, map.Domain + At(site, "")).Element(Img + "image"));
+                Assert.Contains(At(site, "missing.html"), File.ReadAllText(output + "errors.htm"));
+            }
+        }
+
+        [Fact]
+        public void ImageCaptionIsTheImagesDescription()
+        {
+            using (var site = Site())
+            {
+                MapSettings map = NewMap(site.Root);
+                Spider(map);
+                var editor = new EditorManager();
+                DataSet images = editor.GetImages(map.MapId);
+                Row(images, At(site, "logo.png"))["PageDescription"] = "the logo";
+                editor.SaveImages(images);
+
+                XElement image = UrlEntry(WriteAll(map), map.Domain + At(site, "")).Element(Img + "image");
+                Assert.Equal("Logo", (string)image.Element(Img + "title"));
+                Assert.Equal("the logo", (string)image.Element(Img + "caption"));
             }
         }
 

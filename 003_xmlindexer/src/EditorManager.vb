@@ -98,7 +98,7 @@ Public Class EditorManager
         'Mark the deleted urls
         Me.DAL.xml_UpdateUrlsDeleted(Mapid, batchId)
         'Cleanup the RelationshipDelete table
-        Me.DAL.xml_RelationshipsDelete(batchId)
+        Me.DAL.xml_RelationshipsDelete(batchId, Mapid)
     End Sub
 
     ''' <summary>
@@ -160,6 +160,7 @@ Public Class EditorManager
         Dim parallelOptions As New ParallelOptions()
         parallelOptions.MaxDegreeOfParallelism = 5
         Parallel.ForEach(Images, parallelOptions, Sub(Image)
+                                                      DownloadImageAsync(OutputFolder & Path.GetFileName(Image.PageUrl), MapSettings.Domain & Image.PageUrl).Wait()
                                                   End Sub)
 
     End Sub

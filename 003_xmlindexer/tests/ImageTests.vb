@@ -82,7 +82,7 @@ Public Class ImageTests
     <InlineData(True, 200, 200)>
     Public Sub CreateThumbnailFitsOrFills(fill As Boolean, w As Integer, h As Integer)
         File.WriteAllBytes(Folder & "in.png", Png(800, 600))
-        Call New ImageResizer.ImageResizer().CreateThumbnail(Folder & "in.png", Folder & "out.png", 200, 200, fill)
+        Assert.True(New ImageResizer.ImageResizer().CreateThumbnail(Folder & "in.png", Folder & "out.png", 200, 200, fill))
         Assert.Equal(New Size(w, h), Jpeg(Folder & "out.jpg"))
         Using b As New Bitmap(Folder & "out.jpg")
             Assert.True(b.GetPixel(w - 1, h - 1).G < 60, "the picture covers the whole thumbnail")
@@ -90,15 +90,17 @@ Public Class ImageTests
     End Sub
 
     <Fact>
-    Public Sub DownloadImageAsyncWritesFile()
+    Public Sub DonwloadImagesWritesEachImageOfTheList()
         Using site As New TestSite
-            Dim bytes = Png(10, 10)
-            site.Add("/i.png", bytes, 200, "image/png")
+            Dim one = Png(10, 10), two = Png(20, 10)
+            site.Add("/i/one.png", one, 200, "image/png")
+            site.Add("/two.png", two, 200, "image/png")
+            Dim images = {"/i/one.png", "/gone.png", "/two.png"}.Select(Function(u) New xml.core.Url.MapUrl With {.PageUrl = u}).ToList()
             Dim m As New EditorManager
-            m.DownloadImageAsync(Folder & "i.png", site.Root & "i.png").Wait()
-            Assert.Equal(bytes, File.ReadAllBytes(Folder & "i.png"))
-            m.DownloadImageAsync(Folder & "none.png", site.Root & "none.png").Wait()
-            Assert.False(File.Exists(Folder & "none.png"))
+            m.DonwloadImages(Folder, New xml.core.Maps.MapSettings With {.StartUrl = site.Root}, images)
+            Assert.Equal(one, File.ReadAllBytes(Folder & "one.png"))
+            Assert.Equal(two, File.ReadAllBytes(Folder & "two.png"))
+            Assert.False(File.Exists(Folder & "gone.png"))
         End Using
     End Sub
 

@@ -120,6 +120,7 @@ Namespace ImageResizer
             imgOut.Dispose()
 
             grDest.Dispose()
+            Return True
 
         End Function
 

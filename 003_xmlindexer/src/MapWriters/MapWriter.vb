@@ -478,7 +478,7 @@ Namespace MapWriters
                             If Not String.IsNullOrEmpty(s) Then
                                 writer.WriteElementString("image:title", s)
                             End If
-                            s = ui.PageTitle
+                            s = ui.PageDescription
                             If Not String.IsNullOrEmpty(s) Then
                                 writer.WriteElementString("image:caption", s)
                             End If

@@ -28,16 +28,17 @@ Namespace Editor.data
 
 
         ''' <summary>
-        ''' There is no MapId filter, so links in every map written under any other session are
-        ''' marked deleted. Rows are kept, not removed.
+        ''' Links of this map written under any other session are marked deleted. Rows are kept,
+        ''' not removed.
         ''' </summary>
-        Friend Sub xml_RelationshipsDelete(ByVal SessionGuid As String)
+        Friend Sub xml_RelationshipsDelete(ByVal SessionGuid As String, ByVal MapId As Long)
 
             Dim sql As String = ""
-            sql &= " UPDATE tbl_Relationships SET deleted = 1 WHERE SessionGuid <> @SessionGuid "
+            sql &= " UPDATE tbl_Relationships SET deleted = 1 WHERE SessionGuid <> @SessionGuid AND MapId = @MapId "
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@SessionGuid", DbType.String, SessionGuid)
+            db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
             db.ExecuteNonQuery(cmd)
 
         End Sub
