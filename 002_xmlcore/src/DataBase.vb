@@ -29,10 +29,10 @@ Public Class DataBase
     '       47. add in parameter
     '-------------------------------------
     Public Sub addInParameter(ByVal command As IDbCommand, ByVal name As String, ByVal type As DbType, ByVal value As Object)
-        ' Nothing is passed on as is. SqlClient treats a null Value as not supplied, so an SQL
-        ' NULL has to be sent as DBNull.Value.
+        ' Nothing is passed on as DBNull.Value, because SqlClient treats a null Value as not
+        ' supplied.
         If value Is Nothing Then
-            addInParameter(command, name, type, Nothing, "")
+            addInParameter(command, name, type, DBNull.Value, "")
         Else
             addInParameter(command, name, type, value, "")
         End If
@@ -107,6 +107,7 @@ Public Class DataBase
             Return command.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             Logging.LogEvent("executeReaderAsync error " & ex.Message)
+            command.Connection.Close()
             Throw ex
         End Try
     End Function

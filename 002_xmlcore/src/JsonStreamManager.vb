@@ -88,6 +88,7 @@ Public Class JsonStreamManager
         _writer = New System.IO.StreamWriter(_fileDestination)
 
         _writer.Write("[")
+        isFirstObject = True
     End Sub
     Private isFirstObject As Boolean = True
     Dim fs As System.IO.FileStream

@@ -24,7 +24,7 @@ Public Class ReportHelpers
         Select Case responseCode
             Case Is >= 400
                 Return "bi-exclamation-octagon"
-            Case Is <= 200
+            Case Is < 300
                 Return "bi-check-circle"
             Case Else
                 Return "bi-exclamation-triangle"

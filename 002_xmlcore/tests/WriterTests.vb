@@ -172,4 +172,45 @@ Public Class WriterTests
         Assert.Empty(root.Descendants(I + "image"))
     End Function
 
+    <Fact>
+    Public Async Function UnreadableDateKeepsEntriesApartAndPubDateIsInvariant() As Task
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim pages = {New pageUrlResponse With {.Url = "http://site.test/a", .sitemap = True, .DateModified = "soon"},
+                         New pageUrlResponse With {.Url = "http://site.test/b", .sitemap = True, .DateModified = "2024-03-05"}}
+            Assert.Equal(2, (Await SitemapXml(Map(), pages)).Elements(S + "url").Count())
+            Dim folder = NewFolder()
+            Dim w As New SitemapRssWriter
+            Await w.Start(Map(), folder, "")
+            For Each p In pages
+                Await w.writeItem(p)
+            Next
+            Await w.Finish()
+            Dim items = XDocument.Load(Path.Combine(folder, "sitemap.rss")).Root.Element("channel").Elements("item")
+            Assert.Equal({"", "Tue, 05 Mar 2024 00:00:00 Z"}, items.Select(Function(e) If(e.Element("pubDate")?.Value, "")))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+    End Function
+
+    <Fact>
+    Public Async Function ReportsEncodePageTextAndSurviveAFailedStart() As Task
+        Dim folder = NewFolder()
+        Dim page As New pageUrlResponse With {.Url = "http://site.test/?a=1&b=<i>", .responseCode = 200, .responseDescription = "OK"}
+        page.seoLog.Add(New LogItem With {.state = logItemState.warning, .message = "<script>x</script>"})
+        Dim w As New ReportSeoWriter
+        Await w.Start(Map(), folder, Path.GetDirectoryName(GetType(pageParser).Assembly.Location) & Path.DirectorySeparatorChar)
+        Await w.writeItem(page)
+        Await w.Finish()
+        Dim html = File.ReadAllText(Path.Combine(folder, "report-seo-tags.html"))
+        Assert.Contains("http://site.test/?a=1&amp;b=&lt;i&gt;", html)
+        Assert.Contains("&lt;script&gt;x&lt;/script&gt;", html)
+
+        Dim failed As New ReportSitemapWriter
+        Await failed.Start(Map(), Path.Combine(folder, "missing"), "")
+        Await failed.writeItem(page)
+        Await failed.Finish()
+    End Function
+
 End Class

@@ -132,7 +132,7 @@ Namespace Business.writers
 
             Catch ex As Exception
                 ' The error goes into the report as an HTML comment as well as into the log.
-                writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
+                If stream IsNot Nothing Then writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
                 Logging.LogEvent("ERROR REPORT LINK WriteItem - " & ex.Message)
             End Try
         End Function

@@ -95,7 +95,7 @@ Public Class ReportSeoTitles : Implements iWriter
                 stream.Flush()
             End If
         Catch ex As Exception
-            writeToStream("<!-- ERROR - " + ex.Message + "-->").Wait()
+            If (stream IsNot Nothing) Then writeToStream("<!-- ERROR - " + ex.Message + "-->").Wait()
             Logging.LogEvent("ERROR REPORT SEOT WriteItem - " + ex.Message)
         End Try
     End Function

@@ -74,7 +74,7 @@ Public Class ReportSeoWriter
 
             For Each li In page.seoLog
                 If (Not li Is Nothing AndAlso li.state <> logItemState.success) Then
-                    dt.Append(String.Format(Me.itemTemplate, ReportHelpers.getCssItem(li.state), li.state, li.message))
+                    dt.Append(String.Format(Me.itemTemplate, ReportHelpers.getCssItem(li.state), li.state, System.Net.WebUtility.HtmlEncode(li.message)))
                 End If
             Next
             dt.Append("</table>")
@@ -82,16 +82,16 @@ Public Class ReportSeoWriter
             respDescription = page.responseCode & " " & page.responseDescription
             rowType = ReportHelpers.getLogLevel(page.responseCode)
             pageDetail = String.Format(Me.rowTemplate,
-                                       page.Url,
+                                       System.Net.WebUtility.HtmlEncode(page.Url),
                                        ReportHelpers.getCssItem(rowType),
-                                       respDescription,
+                                       System.Net.WebUtility.HtmlEncode(respDescription),
                                        dt.ToString)
             Await Me.writeToStream(pageDetail)
             If (icounter Mod 50 = 0) Then
                 stream.Flush()
             End If
         Catch ex As Exception
-            writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
+            If (Not Me.stream Is Nothing) Then writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
             Logging.LogEvent("ERROR REPORT SEO WRiteItem - " & ex.Message)
         End Try
     End Function

@@ -99,7 +99,7 @@ Public Class ReportWriter
             If icounter Mod 50 = 0 Then stream.Flush()
         Catch ex As Exception
             Logging.LogEvent("ERROR REPORT ALL WriteItem - " & ex.Message)
-            writeToStream("<!-- ERROR - " & System.Net.WebUtility.HtmlEncode(ex.Message) & "-->").Wait()
+            If Not stream Is Nothing Then writeToStream("<!-- ERROR - " & System.Net.WebUtility.HtmlEncode(ex.Message) & "-->").Wait()
         End Try
     End Function
 

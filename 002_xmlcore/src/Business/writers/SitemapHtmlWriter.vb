@@ -90,7 +90,7 @@ Namespace Business.writers
             Catch ex As Exception
                 ' A failed entry leaves an HTML comment in its place and then logs the message, so
                 ' later entries still follow in order.
-                writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
+                If stream IsNot Nothing Then writeToStream("<!-- ERROR - " & ex.Message & "-->").Wait()
                 Logging.LogEvent("ERROR REPORT HTML WriteItem - " & ex.Message)
             End Try
         End Function

@@ -71,6 +71,8 @@ Namespace Business.writers
             Catch ex As Exception
                 Logging.LogEvent("ERROR REPORT RSS Finish - " & ex.Message)
 
+            Finally
+                If stream IsNot Nothing Then stream.Close()
             End Try
         End Function
 
@@ -108,18 +110,19 @@ Namespace Business.writers
 
                 Select Case _map.ModifiedDateType
                     Case EnumModifiedDate.CustomDate
-                        Await writer.WriteElementStringAsync("", "pubDate", Nothing, _map.ModifiedDate.ToString("ddd, dd MMM yyyy HH:mm:ss Z"))
+                        Await writer.WriteElementStringAsync("", "pubDate", Nothing, _map.ModifiedDate.ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss Z", Globalization.CultureInfo.InvariantCulture))
 
                     Case EnumModifiedDate.ServerDate
                         Dim modDate As String = url.userDateModified
                         ' A user-set date is preferred over the crawled one.
                         If String.IsNullOrWhiteSpace(modDate) Then modDate = url.DateModified
-                        If Not String.IsNullOrEmpty(modDate) Then
-                            Await writer.WriteElementStringAsync("", "pubDate", Nothing, Convert.ToDateTime(modDate).ToString("ddd, dd MMM yyyy HH:mm:ss Z"))
+                        Dim pubDate As Date
+                        If Date.TryParse(modDate, pubDate) Then
+                            Await writer.WriteElementStringAsync("", "pubDate", Nothing, pubDate.ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss Z", Globalization.CultureInfo.InvariantCulture))
                         End If
 
                     Case EnumModifiedDate.TodaysDate
-                        Await writer.WriteElementStringAsync("", "pubDate", Nothing, Date.Now.ToString("ddd, dd MMM yyyy HH:mm:ss Z"))
+                        Await writer.WriteElementStringAsync("", "pubDate", Nothing, Date.UtcNow.ToString("ddd, dd MMM yyyy HH:mm:ss Z", Globalization.CultureInfo.InvariantCulture))
 
                     Case EnumModifiedDate.NoDate
                         'do nothing
@@ -133,7 +136,7 @@ Namespace Business.writers
 
 
             Catch ex As Exception
-                writer.WriteComment("ERROR - " & ex.Message)
+                If writer IsNot Nothing Then writer.WriteComment("ERROR - " & ex.Message)
                 Logging.LogEvent("ERROR REPORT RSS WriteItem - " & ex.Message)
             End Try
         End Function

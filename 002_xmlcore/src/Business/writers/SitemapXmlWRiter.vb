@@ -80,6 +80,8 @@ Public Class SitemapXmlWRiter
             stream.Dispose()
         Catch ex As Exception
             Logging.LogEvent("ERROR REPORT Xml Finish - " & ex.Message)
+        Finally
+            If stream IsNot Nothing Then stream.Close()
         End Try
     End Function
 
@@ -107,10 +109,11 @@ Public Class SitemapXmlWRiter
                         d = url.DateModified
                     End If
 
-                    If Not String.IsNullOrEmpty(d) Then
-                        ' A value that doesn't parse as a date throws and is handled by the catch
-                        ' below.
-                        Await writer.WriteElementStringAsync("", "lastmod", Nothing, Convert.ToDateTime(d).ToString("yyyy-MM-dd"))
+                    Dim dm As Date
+                    ' A value that doesn't parse as a date gives no lastmod, so the url element
+                    ' is still closed.
+                    If Date.TryParse(d, dm) Then
+                        Await writer.WriteElementStringAsync("", "lastmod", Nothing, dm.ToString("yyyy-MM-dd"))
                     End If
 
                 Case EnumModifiedDate.TodaysDate
@@ -228,7 +231,7 @@ Public Class SitemapXmlWRiter
 
 
         Catch ex As Exception
-            writer.WriteComment("ERROR - " & ex.Message)
+            If writer IsNot Nothing Then writer.WriteComment("ERROR - " & ex.Message)
             Logging.LogEvent("ERROR REPORT Xml WriteItem - " & ex.Message)
 
         End Try

@@ -96,7 +96,7 @@ Namespace Business.writers
                 Dim x As Integer = icounter Mod 50
 
             Catch ex As Exception
-                writeToStream("<!-- ERROR - " + ex.Message + "-->").Wait()
+                If stream IsNot Nothing Then writeToStream("<!-- ERROR - " + ex.Message + "-->").Wait()
                 Logging.LogEvent("ERROR REPORT SITEMAP WriteItem - " + ex.Message)
             End Try
         End Function

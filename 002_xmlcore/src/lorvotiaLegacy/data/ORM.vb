@@ -193,9 +193,9 @@ Namespace lorvotiaLegacy.data
                                 prop.SetValue(retval, val.ToString, Nothing)
 
                             ElseIf (prop.PropertyType Is GetType(Boolean)) Then
-                                ' Convert.ToBoolean on text accepts only "True" or "False" in any
-                                ' case. A numeric 1 becomes "1" and throws, leaving the default.
-                                prop.SetValue(retval, Convert.ToBoolean(val.ToString), Nothing)
+                                ' Convert.ToBoolean takes a Boolean, a number, or the text "True" or
+                                ' "False" in any case. Other text throws, leaving the default.
+                                prop.SetValue(retval, Convert.ToBoolean(val), Nothing)
 
                             Else
                                 Dim sv As String = val.ToString
