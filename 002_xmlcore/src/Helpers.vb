@@ -70,7 +70,7 @@ Public Class Helpers
                                         .mp4, .mpg, .mov, .avi, .mpeg, .swf, .wmv
                                         "
 
-        If blockList.Contains(extension) = False Then
+        If Regex.IsMatch(blockList, "\." & Regex.Escape(extension) & "\b") = False Then
             Return True
         Else
             Return False
@@ -80,7 +80,7 @@ Public Class Helpers
 
     Public Shared Function geturl(base As String, url As String) As parsedUrl
 
-        Dim RXBadChars As Regex = New Regex("^[a-zA-Z0-9:/.\-#~?=%_]*?$") 'to check for 
+        Dim RXBadChars As Regex = New Regex("^[a-zA-Z0-9:/.\-#~?=%_&+,]*?$") 'to check for 
         If RXBadChars.IsMatch(url) = False Then
             Return New parsedUrl()
         End If
@@ -207,6 +207,7 @@ Public Class Helpers
         Dim parentUri As New Uri(parentURl)
 
         Dim finalUri As New Uri(parentUri, _uri)
+        If finalUri.Authority.Replace("www.", "").ToLower <> parentUri.Authority.Replace("www.", "").ToLower Then Return strurl
         strurl = finalUri.PathAndQuery
 
         If strurl.Substring(0, 1) = "/" Then

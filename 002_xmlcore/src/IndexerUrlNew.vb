@@ -693,7 +693,7 @@ Public Class IndexerUrlNew
     Private Sub ExtractMetaRefreshUrl()
 
         Dim content As String = ""
-        Dim node As HtmlNodeCollection = HtmlDocument.SelectNodes("//meta[contains(@http-equiv, 'refresh')]")
+        Dim node As HtmlNodeCollection = HtmlDocument.SelectNodes("//meta[contains(translate(@http-equiv, 'REFSH', 'refsh'), 'refresh')]")
 
 
         'only return true if UrlOut is not null. meta tags with not contains should have been excluded from results

@@ -12,6 +12,7 @@ Public Class pageParser
 
     Private Sub loadHtml(html As String)
         _html = html
+        _HtmlDocument = Nothing
 
         ' A parse failure is swallowed here, and ParseFullPage checks _HtmlDocument before
         ' extracting anything.
@@ -253,7 +254,7 @@ Public Class pageParser
 
         ' Only the first matching refresh tag is used. isRedirect is set even when the content has
         ' no '=' and the resolved target comes from an empty string.
-        Dim nodes As HtmlAgilityPack.HtmlNodeCollection = _HtmlDocument.SelectNodes("//meta[contains(@http-equiv, 'refresh')]")
+        Dim nodes As HtmlAgilityPack.HtmlNodeCollection = _HtmlDocument.SelectNodes("//meta[contains(translate(@http-equiv, 'REFSH', 'refsh'), 'refresh')]")
         Dim value As String = ""
         If ReadAttributeValue(nodes, "content", value) Then
             Dim url As String = parseRefresh(value)

@@ -92,6 +92,16 @@ Public Class PageJobTests
     End Sub
 
     <Theory>
+    <InlineData("<meta http-equiv=""Refresh"" content=""0; url=/next.html"">", "/next.html")>
+    <InlineData("<img src=""{root}x.png""><img src=""http://localhost/x.png"">", "/x.png http://localhost/x.png")>
+    Public Sub CapitalisedRefreshAndOutsideImage(body As String, expected As String)
+        Using site As New TestSite
+            Dim page = Fetch(site, body, Sub(m) m.ImagesInclude = Maps.EnumImagesInclude.AllImages)
+            Assert.Equal(expected, Children(site, page) & String.Join(" ", page.Images.Select(Function(i) i.PageUrl).OrderBy(Function(u) u, StringComparer.Ordinal)))
+        End Using
+    End Sub
+
+    <Theory>
     <InlineData(True, "", "/q.html?id=5&SID=abc&x")>
     <InlineData(True, "sid, utm", "/q.html?id=5&x")>
     <InlineData(True, "id,sid,x", "/q.html")>

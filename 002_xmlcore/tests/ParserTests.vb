@@ -53,6 +53,18 @@ Public Class ParserTests
         Assert.Empty(pr.images)
     End Function
 
+    <Theory>
+    <InlineData("<meta http-equiv=""Refresh"" content=""0; url=/n"">", "redirect http://site.test/n")>
+    <InlineData("<a href=""/q?a=1&b=2+3,4"">q</a>", "link http://site.test/q?a=1&b=2+3,4")>
+    <InlineData(Nothing, "")>
+    Public Async Function ParserReusedOnAnotherPage(content As String, expected As String) As Task
+        Dim parser As New pageParser()
+        Await parser.ParseFullPage(New pageUrlResponse With {.Url = "http://site.test/", .pagecontent = Html})
+        Dim pr As New pageUrlResponse With {.Url = "http://site.test/", .pagecontent = content}
+        Await parser.ParseFullPage(pr)
+        Assert.Equal(expected, pr.getAttributeValue("title") & If(pr.isRedirect, "redirect " & pr.RedirectUrl, "") & String.Join("", pr.links.Select(Function(l) "link " & l.Url)))
+    End Function
+
     Private Shared Function Checked(ParamArray items As Object()) As ConcurrentDictionary(Of String, BasicLink)
         Dim d As New ConcurrentDictionary(Of String, BasicLink)
         For i = 0 To items.Length - 1 Step 2

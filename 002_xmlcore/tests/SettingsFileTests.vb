@@ -15,6 +15,14 @@ Public Class SettingsFileTests
     End Sub
 
     <Fact>
+    Public Sub DisplayUrlLeavesStartUrl()
+        Dim m As New Maps.MapSummary With {.StartUrl = "http://Site.test/Path"}
+        Assert.Equal("site.test/path", m.DisplayUrl)
+        Assert.Equal("http://Site.test/Path", m.StartUrl)
+        Assert.Equal("", New Maps.MapSummary().DisplayUrl)
+    End Sub
+
+    <Fact>
     Public Sub GetSettingsReadsTheFileOnceWithDefaults()
         ' The settings are cached in a Shared field; clear it so this test makes the first call.
         GetType(SettingsController).GetField("_IndexerSettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)

@@ -95,6 +95,19 @@ Public Class IndexerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OutsideImageKeepsItsHost()
+        Using site As New TestSite, outside As New TestSite
+            site.Add("/", "<img src=""" & outside.Root & "x.png"">")
+            outside.Add("/x.png", New Byte() {1}, 200, "image/png")
+            Dim map As New MapSettings With {.StartUrl = site.Root, .ImagesInclude = EnumImagesInclude.AllImages, .ProcessExternalUrls = True}
+            map.usageProfile.ExternalUrls = True
+            Dim idx As Indexer.Indexer = Crawl(map)
+            Assert.Equal({"/", outside.Root & "x.png"}, idx.AllUrlsForSaving.Values.Select(Function(u) u.PageUrl).OrderBy(Function(s) s, StringComparer.Ordinal))
+            Assert.Equal({"/"}, site.Requests)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The site accepts connections and never answers, so only StopIndexing or SpiderTimeout can end
     ''' the crawl.

@@ -40,13 +40,13 @@ Namespace Emailer
         Private dic As New Dictionary(Of String, String)
 
         Private Function doReplacement(ByVal Content As String, ByVal propertyName As String, ByVal propertyValue As String) As String
-            ' Name and value both reach Regex unescaped. The name is read as a pattern, and "$" in
-            ' the value starts a substitution. Case is ignored, so "name" also replaces "-NAME-".
+            ' The name reaches Regex unescaped and is read as a pattern; "$" in the value is doubled
+            ' so it stays literal. Case is ignored, so "name" also replaces "-NAME-".
             Dim pattern As String = "-" & propertyName & "-"
             Dim NewContent As String
 
             Dim r As Regex = New Regex(pattern, RegexOptions.IgnoreCase)
-            NewContent = r.Replace(Content, propertyValue)
+            NewContent = r.Replace(Content, propertyValue.Replace("$", "$$"))
 
             Return NewContent
         End Function
@@ -74,8 +74,8 @@ Namespace Emailer
             _MasterTemplate = Nothing
             ' The master id is loaded as the only template here, with no master wrapped around it.
             _Template = mTEMPLATE
-            _Template.Subject = subject
             newEmail()
+            _Subject = subject
             ' Must follow newEmail, which would otherwise overwrite the inserted body.
             SetItemvalue("body", body)
 
@@ -207,6 +207,9 @@ Namespace Emailer
             Message.AddHeader("List-Unsubscribe", "<" & _UnsubscribeLink & ">")
             ' Result blocks the calling thread until SendGrid answers.
             Dim response As Response = Client.SendEmailAsync(Message).Result
+            If Not response.IsSuccessStatusCode Then
+                Throw New Exception("SendGrid send failed: " & response.StatusCode.ToString)
+            End If
 
         End Sub
 
@@ -244,7 +247,12 @@ Namespace Emailer
                 .Credentials = New NetworkCredential("hello@mailer.example", "SMTP_PASSWORD_PLACEHOLDER")
             }
             ' Sends synchronously; an SmtpException goes to the caller.
-            smtpClient.Send(Message)
+            Try
+                smtpClient.Send(Message)
+            Finally
+                smtpClient.Dispose()
+                Message.Dispose()
+            End Try
 
         End Sub
 

@@ -28,7 +28,7 @@ Namespace Emailer
 
 
         GMapperError = 203
-        ReviewSubmission = 201
+        ReviewSubmission = 204
     End Enum
    
     ''' <summary>

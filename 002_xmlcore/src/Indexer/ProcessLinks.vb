@@ -96,9 +96,11 @@ End Property
         End If
         incrementCounters(item.responseCode)
 
-        If item.responseCode > maxResponseCode Then
-            maxResponseCode = item.responseCode
-        End If
+        SyncLock countLock
+            If item.responseCode > maxResponseCode Then
+                maxResponseCode = item.responseCode
+            End If
+        End SyncLock
 
     End Function
 

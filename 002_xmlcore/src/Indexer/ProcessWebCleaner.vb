@@ -52,7 +52,7 @@ Public Class ProcessWebCleaner
             page.links = New Concurrent.ConcurrentBag(Of Url.htmllink)(page.links.Where(Function(m) m.responseCode > 200))
 
         Catch ex As Exception
-
+            Throw
         End Try
 
 

@@ -27,8 +27,7 @@ Namespace Maps
         Public ReadOnly Property DisplayUrl As String
             Get
 
-                StartUrl = StartUrl.ToLower
-                Return StartUrl.Replace("http://", "")
+                Return If(StartUrl, "").ToLower.Replace("http://", "")
             End Get
         End Property
 

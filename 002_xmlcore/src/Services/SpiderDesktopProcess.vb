@@ -66,6 +66,7 @@ Namespace Services
                 Dim ts As TimeSpan = DateTime.Now - dtStart
                 Dim totalSeconds = CInt(ts.TotalSeconds)
 
+                jobResponse.Success = True
                 RaiseEvent Complete()
 
             Catch ex As AggregateException
@@ -75,7 +76,7 @@ Namespace Services
                 ' Flatten unwraps nested AggregateExceptions, so every inner exception adds one
                 ' block to the message.
                 For Each e As Exception In exceptions.Flatten.InnerExceptions
-                    errorString &= "EXCEPTION -------- " & vbCrLf & ex.Message & vbCrLf & ex.Source & vbCrLf & ex.TargetSite.Name & vbCrLf & ex.StackTrace & vbCrLf & vbCrLf
+                    errorString &= "EXCEPTION -------- " & vbCrLf & e.Message & vbCrLf & e.Source & vbCrLf & e.TargetSite?.Name & vbCrLf & e.StackTrace & vbCrLf & vbCrLf
                 Next
                 jobResponse.Success = False
                 jobResponse.Message = errorString
@@ -95,7 +96,7 @@ Namespace Services
 
             End Try
 
-
+            Return jobResponse.Success
         End Function
         Public Sub StopIndexing()
             _spider.StopIndexing()
@@ -191,7 +192,7 @@ Namespace Services
             While rd.Read
                 Dim item = populatePageFromRd(rd)
 
-                For Each img In images.Where(Function(i) i.pageId = item.pageId.ToString).Select(Function(i) i).ToList
+                For Each img In images.Where(Function(i) i.pageId = item.pageId.ToString AndAlso Not item.images.Contains(i)).Select(Function(i) i).ToList
                     item.images.Add(img)
                 Next
 

@@ -265,8 +265,8 @@ Namespace Services
 
                 End While
 
-                ' Finish runs once, after every page. Any failure here aborts the job.
-                ' finishReading is reached only if every writer finished.
+                ' Finish runs once, after every page. Any failure here aborts the job, and the
+                ' data file is closed before the failure is rethrown.
                 Try
                     Await sitemapXmlWriter.Finish()
                     Await sitemapRssWriter.Finish()
@@ -283,6 +283,7 @@ Namespace Services
                     jsonManager.finishReading()
                 Catch ex As Exception
                     Trace.TraceInformation("Writing close error - " & ex.Message)
+                    jsonManager.finishReading()
                     Throw ex
                 End Try
 

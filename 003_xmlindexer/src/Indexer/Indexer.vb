@@ -80,7 +80,7 @@ Namespace Indexer
                 If Uri.TryCreate(New Uri(page.PageUrlAbsolute), child, childUri) Then AddUrl(childUri.AbsoluteUri, page, xml.core.Url.UrlTypeId.HTML, "", "")
             Next
             For Each img As xml.core.Url.MapUrl In page.Images
-                AddUrl(_map.Domain & img.PageUrl, page, xml.core.Url.UrlTypeId.Image, img.PageTitle, img.PageDescription)
+                AddUrl(If(img.PageUrl.StartsWith("/"), _map.Domain & img.PageUrl, img.PageUrl), page, xml.core.Url.UrlTypeId.Image, img.PageTitle, img.PageDescription)
             Next
 
             If page.isBlocked Then _map.ErrorMessage = page.Message

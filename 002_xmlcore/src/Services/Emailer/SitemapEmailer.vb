@@ -30,6 +30,7 @@ Public Class SitemapEmailer
             emailer.SetItemvalue("url", url)
 
             emailer.Send(SendWith.SendGrid) 'api
+            Return True
 
         End If
 
