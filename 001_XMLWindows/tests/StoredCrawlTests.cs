@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -307,6 +308,28 @@ namespace XML_Windows.Tests
 
                 XElement url = UrlEntry(WriteAll(map), map.Domain + At(site, "b.html"));
                 Assert.Equal(lastmod == "today" ? DateTime.Now.ToString("yyyy-MM-dd") : lastmod, (string)url.Element(Sm + "lastmod"));
+            }
+        }
+
+        [Fact]
+        public void RssPubDateIsUtcInTheInvariantCulture()
+        {
+            using (var site = Site())
+            {
+                MapSettings map = NewMap(site.Root);
+                Spider(map);
+                var editor = new EditorManager();
+                DataSet pages = editor.GetPages(map.MapId);
+                Row(pages, At(site, "b.html"))["DateModified"] = "2020-05-06";
+                editor.SavePages(pages);
+                CultureInfo culture = CultureInfo.CurrentCulture;
+                CultureInfo.CurrentCulture = new CultureInfo("fr-FR");
+                try
+                {
+                    string pubDate = new DateTime(2020, 5, 6).ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss", CultureInfo.InvariantCulture) + " Z";
+                    Assert.Contains("<pubDate>" + pubDate + "</pubDate>", File.ReadAllText(WriteAll(map) + "rss.xml"));
+                }
+                finally { CultureInfo.CurrentCulture = culture; }
             }
         }
     }

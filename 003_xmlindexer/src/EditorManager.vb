@@ -170,14 +170,15 @@ Public Class EditorManager
     ''' there is overwritten. A non-success status writes nothing.
     ''' </summary>
     Public Async Function DownloadImageAsync(ByVal OutputFolder As String, ByVal Filename As String) As Task
-        Dim response As HttpResponseMessage = Await httpClient.GetAsync(Filename)
-        If response.IsSuccessStatusCode Then
-            Dim stream As Stream = Await response.Content.ReadAsStreamAsync()
-            Dim memStream As MemoryStream = stream
-            Dim fs As FileStream = New FileStream(OutputFolder, FileMode.Create, FileAccess.Write)
-            memStream.WriteTo(fs)
-            fs.Close()
-        End If
+        Using response As HttpResponseMessage = Await httpClient.GetAsync(Filename)
+            If response.IsSuccessStatusCode Then
+                Dim stream As Stream = Await response.Content.ReadAsStreamAsync()
+                Dim memStream As MemoryStream = stream
+                Using fs As FileStream = New FileStream(OutputFolder, FileMode.Create, FileAccess.Write)
+                    memStream.WriteTo(fs)
+                End Using
+            End If
+        End Using
     End Function
 #End Region
 

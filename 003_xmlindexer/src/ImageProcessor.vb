@@ -20,8 +20,11 @@ Public Class ImageProcessor
         'Trim the ImageUrl and create a filename for it
         ImageUrl = ImageUrl.ToLower
         ImageUrl = ImageUrl.Replace("http://", "")
+        ImageUrl = ImageUrl.Replace("https://", "")
         ImageUrl = ImageUrl.Replace(".", "_")
         ImageUrl = ImageUrl.Replace("/", "_")
+        ImageUrl = ImageUrl.Replace(":", "_")
+        ImageUrl = ImageUrl.Replace("?", "_")
         Return ImageUrl & ".jpg"
     End Function
 
@@ -61,15 +64,19 @@ Public Class ImageProcessor
             'Download the bytes of the image. 
             imagebit = Client.DownloadData(Source)
             'Create a stream and the Image from the bytes. 
-            Dim img As Image = Image.FromStream(New MemoryStream(imagebit))
-            'Create a new size with 300 x 300.
-            Dim newsize As New Size(300, 300)
-            'Send the Image, the new size and preserveAspectRatio to the Resize function to create the new image.
-            Dim returnImage As Image = ResizeImage(img, newsize, Me.preserveAspectRatio)
-            'Save the new image to the targetPath.
-            returnImage.Save(Target, ImageFormat.Jpeg)
+            Using ms As New MemoryStream(imagebit), img As Image = Image.FromStream(ms)
+                'Create a new size with 300 x 300.
+                Dim newsize As New Size(300, 300)
+                'Send the Image, the new size and preserveAspectRatio to the Resize function to create the new image.
+                Using returnImage As Image = ResizeImage(img, newsize, Me.preserveAspectRatio)
+                    'Save the new image to the targetPath.
+                    returnImage.Save(Target, ImageFormat.Jpeg)
+                End Using
+            End Using
         Catch ex As Exception
             Return False
+        Finally
+            Client.Dispose()
         End Try
         Return True
     End Function

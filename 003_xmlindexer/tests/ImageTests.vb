@@ -54,6 +54,11 @@ Public Class ImageTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FileNameHoldsNoSchemeColonOrQuery()
+        Assert.Equal("site_test_8080_a_png_v=1.jpg", ImageProcessor.getFilename("https://site.test:8080/a.png?v=1"))
+    End Sub
+
     <Theory>
     <InlineData(True, 200, 300)>
     <InlineData(False, 300, 300)>

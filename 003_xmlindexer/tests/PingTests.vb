@@ -68,7 +68,7 @@ Public Class PingTests
         Dim root As String = Nothing, seen As Task(Of String()) = Nothing
         Using ServeOnce(200, Reply(0, "ok"), root, seen)
             Dim r = PingController.doPing(Site, New PingUrl With {.Type = EnumPingType.Rss, .Method = 2, .ca = root & "p?name=<name>&url=<url>&rss=<rss>"})
-            Assert.Equal("GET /p?name=Ann%20&%20Co&url=http://site.test/&rss=http://site.test/rss.xml", seen.Result(0))
+            Assert.Equal("GET /p?name=Ann+%26+Co&url=http%3a%2f%2fsite.test%2f&rss=http%3a%2f%2fsite.test%2frss.xml", seen.Result(0))
             Assert.Equal({"200", "ok"}, {r.responseCode.ToString(), r.responseMessage})
         End Using
     End Sub

@@ -28,9 +28,9 @@ Public Class Settings
         Dim fileser As New XmlSerializer(theType)
         ' FileMode.Create replaces any existing file, while FileShare.Read lets others read it
         ' during the write.
-        Dim writefile As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
-        fileser.Serialize(writefile, ObjectToSave)
-        writefile.Close()
+        Using writefile As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
+            fileser.Serialize(writefile, ObjectToSave)
+        End Using
     End Sub
 
     ''' <summary>

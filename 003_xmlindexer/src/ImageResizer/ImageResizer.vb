@@ -89,6 +89,7 @@ Namespace ImageResizer
 
             Dim imgNew As New Bitmap(SizeX, SizeY, PixelFormat.Format32bppArgb)
 
+            grDest.Dispose()
             grDest = Graphics.FromImage(imgNew)
 
             ' JPEG has no alpha channel, so transparent or uncovered areas come out white.

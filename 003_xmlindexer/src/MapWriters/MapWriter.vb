@@ -540,7 +540,7 @@ Namespace MapWriters
                     writer.WriteElementString("link", strFile)
                     writer.WriteElementString("description", u.PageDescription)
                     If Not String.IsNullOrEmpty(u.DateModified) Then
-                        writer.WriteElementString("pubDate", Convert.ToDateTime(u.DateModified).ToString("ddd, dd MMM yyyy HH:mm:ss Z"))
+                        writer.WriteElementString("pubDate", Convert.ToDateTime(u.DateModified).ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss Z", Globalization.CultureInfo.InvariantCulture))
                     End If
                     writer.WriteEndElement()
                 Next
@@ -568,10 +568,10 @@ Namespace MapWriters
         End Function
 
         Private Function SetItemvalue(ByVal HTML As String, ByVal PropertyName As String, ByVal PropertValue As String) As String
-            ' Every "<name>" is replaced, case-insensitively. The value goes in as a regex
-            ' replacement, so "$" sequences in it are read as substitutions.
+            ' Every "<name>" is replaced, case-insensitively. "$" in the value is doubled so the
+            ' regex replacement writes it as given.
             Dim reg As New Regex("<" & PropertyName & ">", RegexOptions.IgnoreCase)
-            Return reg.Replace(HTML, PropertValue)
+            Return reg.Replace(HTML, PropertValue.Replace("$", "$$"))
         End Function
 
         ''' <summary>

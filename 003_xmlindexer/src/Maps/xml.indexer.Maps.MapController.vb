@@ -110,6 +110,7 @@ Public Class MapController
 
         Catch ex As Exception
             Dim msg = ex.Message
+            Throw
 
         End Try
 

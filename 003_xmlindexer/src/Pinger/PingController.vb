@@ -35,8 +35,8 @@ Public Class PingController
             ' bepaal welke url
 
             If ping.Type = xml.indexer.Pinger.EnumPingType.Sitemap Then
-                ' Only the sitemap URL is URL-encoded into the <url> placeholder. The weblog GET
-                ' placeholders below are filled unencoded.
+                ' The sitemap URL is URL-encoded into the <url> placeholder, as are the weblog GET
+                ' placeholders below.
                 wrq = WebRequest.Create(ping.ca.Replace("<url>", HttpUtility.UrlEncode(ps.PingUrlSitemap)))
             Else
                 Dim WeblogUrl As String = ping.ca
@@ -51,9 +51,9 @@ Public Class PingController
                     ' must be set before this call.
                     Dim xmlstr As String = AddXmlToRequest(True, wrq, ps.WebsiteName, ps.WebsiteUrl, ps.PingUrlRss)
                 Else
-                    WeblogUrl = WeblogUrl.Replace("<name>", ps.WebsiteName)
-                    WeblogUrl = WeblogUrl.Replace("<url>", ps.WebsiteUrl)
-                    WeblogUrl = WeblogUrl.Replace("<rss>", ps.PingUrlRss)
+                    WeblogUrl = WeblogUrl.Replace("<name>", HttpUtility.UrlEncode(ps.WebsiteName))
+                    WeblogUrl = WeblogUrl.Replace("<url>", HttpUtility.UrlEncode(ps.WebsiteUrl))
+                    WeblogUrl = WeblogUrl.Replace("<rss>", HttpUtility.UrlEncode(ps.PingUrlRss))
                     wrq = WebRequest.Create(WeblogUrl)
                     wrq.Method = "GET"
                 End If
@@ -137,6 +137,7 @@ Public Class PingController
         Dim writer As New XmlWriterSettings()
         writer.Encoding = Encoding.UTF8
         writer.Indent = True
+        writer.CloseOutput = True
 
         Using myXmlWriter As XmlWriter = XmlWriter.Create(req.GetRequestStream(), writer)
             myXmlWriter.WriteStartDocument()

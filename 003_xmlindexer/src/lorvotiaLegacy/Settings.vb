@@ -30,9 +30,9 @@ Public Class Settings
         Dim fileser As New XmlSerializer(theType)
         ' FileMode.Create overwrites an existing file, and other readers may open it during the
         ' write.
-        Dim writefile As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
-        fileser.Serialize(writefile, ObjectToSave)
-        writefile.Close()
+        Using writefile As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
+            fileser.Serialize(writefile, ObjectToSave)
+        End Using
     End Sub
 
     ''' <summary>

@@ -212,7 +212,7 @@ Namespace Editor.data
                 db.AddInParameter(cmd, "@dateUpdated", DbType.DateTime, dteNow)
 
             End With
-            Return db.ExecuteScalar(cmd)
+            Return db.ExecuteNonQuery(cmd) <> 0
 
 
         End Function
@@ -360,7 +360,7 @@ Namespace Editor.data
 
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            db.AddInParameter(cmd, "@MapID", DbType.Int16, MapID)
+            db.AddInParameter(cmd, "@MapID", DbType.Int64, MapID)
 
             Dim dt As New DataTable
             Using reader = db.ExecuteReader(cmd)
@@ -387,7 +387,7 @@ Namespace Editor.data
 
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            db.AddInParameter(cmd, "@MapID", DbType.Int16, MapID)
+            db.AddInParameter(cmd, "@MapID", DbType.Int64, MapID)
             db.AddInParameter(cmd, "@ParentID", DbType.String, ParentId)
 
             Dim dt As New DataTable
