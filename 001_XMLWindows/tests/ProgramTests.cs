@@ -67,7 +67,7 @@ namespace XML_Windows.Tests
             }
         }
 
-        static object Scalar(string sql, params object[] values)
+        internal static object Scalar(string sql, params object[] values)
         {
             var db = xml.indexer.Connection.DAL.CreateDatabase();
             var cmd = db.GetSqlStringCommand(sql);

@@ -134,6 +134,54 @@ namespace XML_Windows.Tests
             Assert.DoesNotContain(new EditorManager().GetMaps(User), m => m.MapId == map.MapId);
         }
 
+        // ---- The program's data layers ----
+
+        [Fact]
+        public void LastSessionIsTheNewestOfTheMapsOwnCrawls()
+        {
+            long map = -DateTime.Now.Ticks;
+            ProgramTests.Scalar("INSERT INTO tbl_Spider_Urls (MapId, SessionGuid, DateAdded) VALUES (@p0, 'a', '2001-01-01'), (@p1, 'b', '2001-01-02')", map, map - 1);
+            Assert.Equal("a", new DAL().getLastSession(map));
+            ProgramTests.Scalar("DELETE FROM tbl_Spider_Urls WHERE MapId IN (@p0, @p1)", map, map - 1);
+        }
+
+        [Fact]
+        public void DataLayerCountsListsAndBacksUpAUsersMaps()
+        {
+            AppDomain domain = AppDomain.CreateDomain("data", null, new AppDomainSetup { ApplicationBase = Bin });
+            domain.DoCallBack(() =>
+            {
+                var dal = new data.DAL();
+                dal.InitialiseDatabase();
+                string user = Guid.NewGuid().ToString(), backup = Path.GetTempFileName() + ".sqllite";
+                MapSettings[] maps = { new MapSettings(), new MapSettings() };
+                pageUrlResponse[] pages = { new pageUrlResponse { Url = "/", Type = UrlTypeId.Page, sitemap = true, isInternal = true, responseCode = 200 }, new pageUrlResponse { Url = "/" } };
+                Guid[] sessions = { Guid.NewGuid(), Guid.NewGuid() };
+                for (int i = 0; i < 2; i++)
+                {
+                    maps[i].MapId = dal.xml_AddMap(user, maps[i]);
+                    pages[i].pageId = Guid.NewGuid();
+                    dal.xml_AddUrl(sessions[i], maps[i].MapId, pages[i]);
+                }
+                long map = maps[0].MapId;
+                dal.xml_AddImage(map, sessions[0], pages[0].pageId, new htmlimage { Url = "/i.png" });
+                dal.xml_RelationshipsUpdate(sessions[0], map, pages[0].pageId, pages[0].pageId);
+                DataSet ds = dal.GetPages(map);
+                ds.Tables[0].Rows[0]["Exclude"] = true;
+                dal.UpdateUrls(ds);
+                dal.UpdateLastIndexed(user, map);
+                dal.backup(backup);
+                AppDomain.CurrentDomain.SetData("r", string.Join(" ", dal.xml_GetMapCount(user), dal.xml_GetUrlCount(user), dal.xml_GetMaps(user).Count,
+                    dal.xml_GetExistingUrlsOLD(map).Count, dal.xml_GetExistingUrls(map).Count, dal.xml_GetExistingImages(map).Count, dal.getLastSession(map) == sessions[0].ToString(),
+                    dal.GetPages(map).Tables[0].Rows[0]["Exclude"], dal.getErrors(map, pages[0].pageId.ToString()).Tables[0].Rows.Count, dal.GetImagesForExport(map).Count,
+                    dal.GetAllUrlsForExport(map).Read(), dal.xml_GetMap(user, map).LastIndexed > DateTime.Today, dal.xml_UpdateMap(user, maps[0]), dal.xml_DeleteMap(user, maps[1].MapId),
+                    new FileInfo(backup).Length > 0));
+                File.Delete(backup);
+            });
+            Assert.Equal("2 1 2 1 1 1 True True 0 0 False True True True True", domain.GetData("r"));
+            AppDomain.Unload(domain);
+        }
+
         // ---- Review and edit a crawl ----
 
         [Fact]

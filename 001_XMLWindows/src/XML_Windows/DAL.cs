@@ -47,7 +47,7 @@ namespace XML_Windows
             // Returns an empty string when no row matches, since ExecuteScalar then gives null. A
             // NULL SessionGuid also comes back empty, because DBNull converts to "".
             Database db = xml.indexer.Connection.DAL.CreateDatabase();
-            string sql = "SELECT SessionGuid FROM tbl_Spider_Urls WHERE MapId = @MapID AND DateAdded = (SELECT MAX(DateAdded) FROM tbl_Spider_Urls) LIMIT 1";
+            string sql = "SELECT SessionGuid FROM tbl_Spider_Urls WHERE MapId = @MapID AND DateAdded = (SELECT MAX(DateAdded) FROM tbl_Spider_Urls WHERE MapId = @MapID) LIMIT 1";
             System.Data.Common.DbCommand cmd = db.GetSqlStringCommand(sql);
             db.AddInParameter(cmd, "@MapId", DbType.Int64, mapId);
             Object result = db.ExecuteScalar(cmd);
@@ -144,9 +144,8 @@ namespace XML_Windows
         private bool doBackup()
         {
             doNotify("Making backup");
-            // The name is unique only to the second. The hh pattern is a 12-hour clock, so a
-            // morning and an evening run can produce the same name.
-            string BackupPath =  Helpers.AppDataPath + "\\bak_" + DateTime.Now.ToString("yyyy-MM-dd-hh-mm-ss") + ".sqllite";
+            // The name is unique only to the second, on a 24-hour clock.
+            string BackupPath =  Helpers.AppDataPath + "\\bak_" + DateTime.Now.ToString("yyyy-MM-dd-HH-mm-ss") + ".sqllite";
             backup(BackupPath);
             return true;
         }
@@ -211,7 +210,7 @@ namespace XML_Windows
                 {
                     doNeedBackup = doBackup();
                 }
-                doNotify("Applying update 2");
+                doNotify("Applying update 3");
                 SQL = @"ALTER TABLE [tbl_System] 
                             ADD RegisteredEmail [varchar](256) ";
                 db.ExecuteNonQuery(CommandType.Text, SQL);

@@ -24,7 +24,7 @@ namespace XML_Windows.data
         /// The database file lives in the application data folder. backup copies this file
         /// directly, so a backup reflects whatever is on disk at that moment.
         /// </summary>
-        string Path = Helpers.AppDataPath + "\\data_v2.sqllite";
+        string Path = Helpers.AppDataPath + "\\data_v3-1.sqllite";
 
         DataBase db = new DataBase(new ProviderSQLite());
       
@@ -71,17 +71,15 @@ namespace XML_Windows.data
         }
 
         /// <summary>
-        /// Returns the session of a map's newest crawl, or an empty string if no row matches. The
-        /// inner MAX(DateAdded) is taken across every map, so a map whose rows are not the newest
-        /// overall gets an empty string.
+        /// Returns the session of a map's newest crawl, or an empty string if no row matches.
         /// </summary>
         public String getLastSession(long mapId)
         {
             string strSQL = "SELECT SessionGuid FROM tbl_Spider_Urls WHERE MapId = @MapID " +
-                                   "AND DateAdded = (SELECT MAX(DateAdded) FROM tbl_Spider_Urls) LIMIT 1";
+                                   "AND DateAdded = (SELECT MAX(DateAdded) FROM tbl_Spider_Urls WHERE MapId = @MapID) LIMIT 1";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, mapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, mapId);
 
             object result = db.executeScalar(cmd);
             if (result == null)
@@ -422,7 +420,7 @@ namespace XML_Windows.data
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
             db.addInParameter(cmd, "@SessionGuid", System.Data.DbType.String, SessionGuid.ToString());
-            db.addInParameter(cmd, "@Mapid", System.Data.DbType.Int64, mapId);
+            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, mapId);
             db.addInParameter(cmd, "@Parent", System.Data.DbType.String, parent.ToString());
             db.addInParameter(cmd, "@Child", System.Data.DbType.String, child.ToString());
             db.addInParameter(cmd, "@DateAdded", System.Data.DbType.DateTime, DateTime.Now);
@@ -497,12 +495,12 @@ namespace XML_Windows.data
         public List<MapUrl> xml_GetExistingUrlsOLD(long MapId)
         {
             string strSQL = "" +
-               " SELECT UrlId,ParentId, PageUrl, UrlTypeId  " +
+               " SELECT UrlId, PageUrl, UrlTypeId  " +
                " FROM   tbl_Spider_Urls " +
                " WHERE isDeleted = false  AND  MapId =  @MapID ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
 
             using (IDataReader rd = db.executeReader(cmd))
             {
@@ -512,7 +510,7 @@ namespace XML_Windows.data
                 {
                     MapUrl url = new MapUrl();
                     url.UrlId = new Guid(rd["UrlId"].ToString());
-                    url.UrlTypeId = (UrlTypeId)rd["UrlTypeId"];
+                    url.UrlTypeId = (UrlTypeId)Convert.ToInt32(rd["UrlTypeId"]);
                     url.PageUrl = rd["PageUrl"].ToString();
                     result.Add(url);
                 }
@@ -536,7 +534,7 @@ namespace XML_Windows.data
             strSQL += " WHERE   MapId =  @MapID ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
             Dictionary<string,Guid> result = new Dictionary<string, Guid>();
             using (IDataReader rd = db.executeReader(cmd))
             {
@@ -566,7 +564,7 @@ namespace XML_Windows.data
             strSQL += " WHERE   MapId =  @MapID ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
 
             Dictionary<string, Guid> result = new Dictionary<string, Guid>();
             using (IDataReader rd = db.executeReader(cmd))
@@ -604,7 +602,7 @@ namespace XML_Windows.data
             db.addInParameter(cmd, "@SessionGuid", System.Data.DbType.String, sessionGUId);
             db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
             db.addInParameter(cmd, "@UrlId", System.Data.DbType.String, Url.pageId);
-            db.addInParameter(cmd, "@pageUrl", System.Data.DbType.String, Url.Url);
+            db.addInParameter(cmd, "@PageUrl", System.Data.DbType.String, Url.Url);
             db.addInParameter(cmd, "@UrlTypeId", System.Data.DbType.Int64, Url.Type);
             db.addInParameter(cmd, "@isSitemap", System.Data.DbType.Boolean, Url.sitemap);
             db.addInParameter(cmd, "@isInternal", System.Data.DbType.Boolean, Url.isInternal);
@@ -755,7 +753,7 @@ namespace XML_Windows.data
 
             db.addInParameter(cmd, "@isSitemap", System.Data.DbType.Boolean, image.sitemap);
 
-            db.addInParameter(cmd, "@dateUpdated", System.Data.DbType.DateTime, DateTime.Now);
+            db.addInParameter(cmd, "@DateUpdated", System.Data.DbType.DateTime, DateTime.Now);
 
 
             return db.executeNonQuery(cmd) > 0;
@@ -876,8 +874,7 @@ namespace XML_Windows.data
 
         /// <summary>
         /// Broken links with a response code of 400 or more, each paired with every page that links
-        /// to it, so one bad URL can appear once for each parent. The MapID is bound as Int16, so
-        /// map ids above 32767 do not fit that type.
+        /// to it, so one bad URL can appear once for each parent.
         /// </summary>
         internal DataSet getErrors(long MapID)
         {
@@ -888,7 +885,7 @@ namespace XML_Windows.data
             strSQL += "     AND tbl_Spider_Urls.ResponseCode >= 400  ";
             strSQL += " ORDER BY ParentUrl";
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int16, MapID);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapID);
            
             DataTable results = new DataTable();
             using (IDataReader rd = db.executeReader(cmd))
@@ -913,8 +910,8 @@ namespace XML_Windows.data
             strSQL += "     AND tbl_Spider_Urls.ResponseCode >= 300    ";
             strSQL += " ORDER BY tbl_Spider_Urls.PageUrl";
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int16, MapID);
-            db.addInParameter(cmd, "@ParentID", System.Data.DbType.String, ParentId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapID);
+            db.addInParameter(cmd, "@ParentId", System.Data.DbType.String, ParentId);
 
             DataTable results = new DataTable();
             using (IDataReader rd = db.executeReader(cmd))
@@ -987,7 +984,7 @@ namespace XML_Windows.data
             db.addInParameterColumn(updateCommand, "@PageAuthor", System.Data.DbType.String, "UserPageAuthor");
 
             db.addInParameter(updateCommand, "@date", System.Data.DbType.DateTime, DateTime.Now);
-            db.addInParameterColumn(updateCommand, "@UrlId", System.Data.DbType.String, "UrlId");
+            db.addInParameterColumn(updateCommand, "@UrlID", System.Data.DbType.String, "UrlId");
             db.saveDataSet(ds, null, updateCommand, null);
 
         }
@@ -1009,7 +1006,7 @@ namespace XML_Windows.data
             strSQL += "         (Exclude IS  NULL OR Exclude = false)";
             strSQL += " ORDER BY PageTitle ASC";
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
 
             return db.executeReader(cmd);
 
@@ -1053,7 +1050,7 @@ namespace XML_Windows.data
             strSQL += "         isInternal = true AND";
             strSQL += "         (Exclude IS  NULL OR Exclude = false)";
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
 
             List<htmlimage> result = new List<htmlimage>();
 
@@ -1177,7 +1174,7 @@ namespace XML_Windows.data
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
 
             db.addInParameter(cmd, "@date", System.Data.DbType.DateTime, DateTime.Now);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
             db.addInParameter(cmd, "@UserId", System.Data.DbType.String, UserId);
 
             db.executeNonQuery(cmd);
@@ -1268,7 +1265,7 @@ namespace XML_Windows.data
             strSQL += " UPDATE tbl_Maps SET Deleted = 1 WHERE MapId = @MapID AND UserId = @UserId ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
-            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, MapId);
+            db.addInParameter(cmd, "@MapID", System.Data.DbType.Int64, MapId);
             db.addInParameter(cmd, "@UserId", System.Data.DbType.String, UserId);
 
             return db.executeNonQuery(cmd) > 0;
@@ -1292,7 +1289,7 @@ namespace XML_Windows.data
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
             db.addInParameter(cmd, "@MapName", System.Data.DbType.String, Map.MapName);
             db.addInParameter(cmd, "@Root", System.Data.DbType.String, Map.StartUrl);
-            db.addInParameter(cmd, "@Settings", System.Data.DbType.String, settings);
+            db.addInParameter(cmd, "@settings", System.Data.DbType.String, settings);
             db.addInParameter(cmd, "@date", System.Data.DbType.DateTime, DateTime.Now);
             db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, Map.MapId);
             db.addInParameter(cmd, "@UserId", System.Data.DbType.String, UserId.ToString());
@@ -1303,7 +1300,7 @@ namespace XML_Windows.data
         public long xml_GetUrlCount(string UserId)
         {
 
-            string strSQL = " SELECT * FROM tbl_Urls";
+            string strSQL = " SELECT COUNT(*) FROM tbl_Spider_Urls INNER JOIN tbl_Maps ON tbl_Spider_Urls.MapId = tbl_Maps.MapId";
             strSQL += " WHERE UrlTypeId = 1 AND UserId = @UserId ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
@@ -1318,7 +1315,7 @@ namespace XML_Windows.data
         public long xml_GetMapCount(string UserId)
         {
 
-            string strSQL = " SELECT * FROM tbl_Maps";
+            string strSQL = " SELECT COUNT(*) FROM tbl_Maps";
             strSQL += " WHERE UserId = @UserId ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
@@ -1372,7 +1369,7 @@ namespace XML_Windows.data
 
         public List<MapSummary> xml_GetMaps(string UserId)
         {
-            string strSQL = "usp_UserMaps";
+            string strSQL = "SELECT UserId, MapId, Root as StartUrl FROM tbl_Maps WHERE deleted = 0 AND UserId = @UserId";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
             db.addInParameter(cmd, "@UserId", System.Data.DbType.String, UserId);
