@@ -16,6 +16,7 @@ public class ImageProcessor
     {
         ImageUrl = ImageUrl.ToLower();
         ImageUrl = ImageUrl.Replace("http://", "");
+        ImageUrl = ImageUrl.Replace("https://", "");
         ImageUrl = ImageUrl.Replace(".", "_");
         ImageUrl = ImageUrl.Replace("/", "_");
 
@@ -56,15 +57,17 @@ public class ImageProcessor
     /// </summary>
     public bool GetImage(string Source, string Target)
     {
-        var wc = new WebClient();
+        using (var wc = new WebClient())
         try
         {
-            var im = Image.FromStream(new MemoryStream(wc.DownloadData(Source)));
-
-            var siz = new Size(300, 300);
-            var i2 = ResizeImage(im, siz, preserveAspectRatio);
-
-            i2.Save(Target, System.Drawing.Imaging.ImageFormat.Jpeg);
+            using (var im = Image.FromStream(new MemoryStream(wc.DownloadData(Source))))
+            {
+                var siz = new Size(300, 300);
+                using (var i2 = ResizeImage(im, siz, preserveAspectRatio))
+                {
+                    i2.Save(Target, System.Drawing.Imaging.ImageFormat.Jpeg);
+                }
+            }
         }
         catch (Exception)
         {

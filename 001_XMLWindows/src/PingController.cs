@@ -58,7 +58,7 @@ public class PingController
             {
                 var pingUrlStr = ping.PingUrl;
                 // Method 1 sends an XML-RPC extendedPing body by POST. Any other value fills the
-                // name, url and rss placeholders into the URL and sends a GET.
+                // name, url and rss placeholders, URL-encoded, into the URL and sends a GET.
                 if (ping.Method == 1)
                 {
                     request = (HttpWebRequest)WebRequest.Create(pingUrlStr);
@@ -74,9 +74,9 @@ public class PingController
                 }
                 else
                 {
-                    pingUrlStr = pingUrlStr.Replace("<name>", ps.WebsiteName);
-                    pingUrlStr = pingUrlStr.Replace("<url>", ps.WebsiteUrl);
-                    pingUrlStr = pingUrlStr.Replace("<rss>", ps.PingUrlRss);
+                    pingUrlStr = pingUrlStr.Replace("<name>", HttpUtility.UrlEncode(ps.WebsiteName));
+                    pingUrlStr = pingUrlStr.Replace("<url>", HttpUtility.UrlEncode(ps.WebsiteUrl));
+                    pingUrlStr = pingUrlStr.Replace("<rss>", HttpUtility.UrlEncode(ps.PingUrlRss));
                     request = (HttpWebRequest)WebRequest.Create(pingUrlStr);
                     request.Method = "GET";
                 }

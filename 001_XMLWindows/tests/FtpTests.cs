@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.NetworkInformation;
 using System.Net.Sockets;
 using XML_Windows.FTP;
 using Xunit;
@@ -125,6 +126,19 @@ namespace XML_Windows.Tests
             Assert.False(File.Exists(f[1]));
             var e = Record.Exception(() => p.delete(f[0]));
             Assert.Equal(missingThrows, e != null);
+        }
+
+        [Fact]
+        public void FtpCallsCloseTheirConnections()
+        {
+            var d = NewPath("FTP");
+            var p = Provider("FTP");
+            p.createDirectory(d[0]);
+            p.upload(d[0] + "/a", LocalFile("x"));
+            p.getDirectory(d[0]);
+            Assert.ThrowsAny<Exception>(() => p.getDirectory(d[0] + "/missing"));
+            p.delete(d[0] + "/a");
+            Assert.DoesNotContain(IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections(), c => c.RemoteEndPoint.Port == s.FtpPort && c.State == TcpState.Established);
         }
     }
 }

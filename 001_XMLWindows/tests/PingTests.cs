@@ -82,7 +82,7 @@ namespace XML_Windows.Tests
             using (ServeOnce(200, Reply(0, "ok"), out string root, out var seen))
             {
                 var r = PingController.doPing(Site, new PingUrl { Type = EnumPingType.XML_RPC, Method = 2, PingUrl = root + "p?name=<name>&url=<url>&rss=<rss>" });
-                Assert.Equal("GET /p?name=Ann%20&%20Co&url=http://site.test/&rss=http://site.test/rss.xml", seen.Result[0]);
+                Assert.Equal("GET /p?name=Ann+%26+Co&url=http%3a%2f%2fsite.test%2f&rss=http%3a%2f%2fsite.test%2frss.xml", seen.Result[0]);
                 Assert.Equal(new[] { "200", "ok" }, new[] { r.responseCode.ToString(), r.responseMessage });
             }
         }
@@ -163,6 +163,12 @@ namespace XML_Windows.Tests
                 Assert.True(new ImageProcessor { preserveAspectRatio = preserve }.GetImage(site.Root + "tall.png", folder + "t.jpg"));
                 Assert.Equal(new Size(w, h), Jpeg(folder + "t.jpg"));
             }
+        }
+
+        [Fact]
+        public void SecureImageUrlGivesTheSameFileName()
+        {
+            Assert.Equal(ImageProcessor.getFilename("http://site.test/a.png"), ImageProcessor.getFilename("https://site.test/a.png"));
         }
 
         [Fact]

@@ -185,5 +185,30 @@ namespace XML_Windows.Tests
                 }
             }
         }
+
+        [Fact]
+        public void StopRightAfterSpiderStopsTheCrawl()
+        {
+            using (var site = new TestSite())
+            {
+                site.Add("", "<a href='a.html'>a</a>");
+                site.DelayMs = 1500;
+                using (var app = new App(site.Root, NewFolder()))
+                {
+                    // A write held on the database keeps the crawl loading the map's saved URLs.
+                    using (var hold = new System.Data.SQLite.SQLiteConnection("Data Source=" + Path.Combine(DataFolder, "data.sqllite")))
+                    using (var begin = new System.Data.SQLite.SQLiteCommand("BEGIN EXCLUSIVE", hold))
+                    {
+                        hold.Open();
+                        begin.ExecuteNonQuery();
+                        app.Window.Click("btnSpider");
+                        app.Window.Click("btnCancel");
+                    }
+                    Until(() => app.Window.Enabled("btnSpider"));
+                    Assert.Equal("", app.Window.Text("txtUrls"));
+                    Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tbl_Spider_Urls WHERE MapId = @p0", MapId(site.Root)));
+                }
+            }
+        }
     }
 }

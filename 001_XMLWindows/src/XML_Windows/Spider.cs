@@ -73,6 +73,8 @@ namespace XML_Windows
             indexerSettings.SpiderTimeout = 9999;
             indexerSettings.RequestTimeout = 99;
             idx = new xml.indexer.Indexer.Indexer(indexerSettings);
+            // Stop may have been pressed before the indexer existed.
+            if (cancelled) idx.StopIndexing();
 
             Map.MaxThreads = 20;
 
@@ -173,7 +175,7 @@ namespace XML_Windows
             cancelled = true;
 
             txtProgress.Text = "Cancelling ...." + Environment.NewLine + txtProgress.Text;
-            idx.StopIndexing();
+            if (idx != null) idx.StopIndexing();
 
             txtProgress.Text = "Spidering stopped." + Environment.NewLine + txtProgress.Text;
 

@@ -239,7 +239,7 @@ namespace XML_Windows.BLL
         }
         public async Task DownloadImageAsync(string OutputFolder, string Filename)
         {
-            string outputFile = null;
+            string outputFile = OutputFolder + Path.GetFileName(Filename);
 
             HttpResponseMessage response = await httpClient.GetAsync(Filename);
             if (response.IsSuccessStatusCode)
@@ -259,6 +259,7 @@ namespace XML_Windows.BLL
             var options = new ParallelOptions() { MaxDegreeOfParallelism = 5 };
             Parallel.ForEach(Images, options, Image =>
            {
+               DownloadImageAsync(OutputFolder, MapSettings.Domain + Image.PageUrl).Wait();
            }
             );
         }

@@ -42,15 +42,14 @@ namespace XML_Windows.FTP
 
         /// <summary>
         /// Overwrite replaces any existing remote file of the same name. The connected client is
-        /// not disposed here.
+        /// disposed when the call ends, whether or not the upload succeeds.
         /// </summary>
         public void upload(string remoteFile, string localFile)
         {
             try
             {
 
-                FluentFTP.FtpClient client = createClient();
-
+                using (FluentFTP.FtpClient client = createClient())
                 using (System.IO.FileStream fileStream = System.IO.File.OpenRead(localFile))
                 {
                     client.Upload(fileStream, remoteFile, FtpRemoteExists.Overwrite);
@@ -78,6 +77,10 @@ namespace XML_Windows.FTP
                
                 Console.WriteLine(e.ToString());
             }
+            finally
+            {
+                client.Dispose();
+            }
         }
 
         /// <summary>
@@ -95,6 +98,10 @@ namespace XML_Windows.FTP
             catch (Exception e)
             {
                 Console.WriteLine(e.ToString());
+            }
+            finally
+            {
+                client.Dispose();
             }
         }
 
@@ -121,6 +128,10 @@ namespace XML_Windows.FTP
             catch (Exception e)
             {
                 throw e;
+            }
+            finally
+            {
+                client.Dispose();
             }
            return list;
         }

@@ -5,22 +5,24 @@ namespace XML_Windows.apiControllers
     class apiReviewController
     {
         /// <summary>
-        /// The static baseUrl is shared, so it is set before every call. The result is discarded,
-        /// so failures are not reported.
+        /// The static baseUrl is shared, so it is set before every call. Returns false when the
+        /// server rejects the review, because doRequest then yields null.
         /// </summary>
-        public static void addRating(string captchaToken, string Response, xml.core.Rating.Review Rating)
+        public static bool addRating(string captchaToken, string Response, xml.core.Rating.Review Rating)
         {
             apiController.baseUrl = "https://localhost:44376";
             var result = apiController.post<string>("/api/review/", captchaToken, Response, Rating);
+            return result != null;
         }
 
         /// <summary>
-        /// This sends the same POST to the same route as addRating.
+        /// This sends the same POST to the same route as addRating, and returns false the same way.
         /// </summary>
-        public static void updateRating(string captchaToken, string Response, xml.core.Rating.Review Rating)
+        public static bool updateRating(string captchaToken, string Response, xml.core.Rating.Review Rating)
         {
             apiController.baseUrl = "https://localhost:44376";
             var result = apiController.post<string>("/api/review/", captchaToken, Response, Rating);
+            return result != null;
         }
 
         /// <summary>
