@@ -49,7 +49,7 @@ public class ImageProcessor
             }
         });
 
-        ImagesDownloaded.Invoke();
+        ImagesDownloaded?.Invoke();
     }
 
     /// <summary>

@@ -166,6 +166,14 @@ namespace XML_Windows.Tests
         }
 
         [Fact]
+        public void GetImagesNeedsNoHandler()
+        {
+            var dt = new DataTable();
+            dt.Columns.Add("Url");
+            new ImageProcessor().GetImages("unused", dt, folder);
+        }
+
+        [Fact]
         public void SecureImageUrlGivesTheSameFileName()
         {
             Assert.Equal(ImageProcessor.getFilename("http://site.test/a.png"), ImageProcessor.getFilename("https://site.test/a.png"));

@@ -79,8 +79,7 @@ namespace XML_Windows.BLL
                 pageUrlResponse url = JSM.currentPage;
                 processSitemap.ProcessItem(map, url);
                 savePageUrl(map.MapId, sessionGUID, url);
-                // Throws NullReferenceException if no handler is attached to progressUpdate.
-                progressUpdate("SAVE "+url.url);
+                progressUpdate?.Invoke("SAVE "+url.url);
             }
             JSM.finishReading();
 
