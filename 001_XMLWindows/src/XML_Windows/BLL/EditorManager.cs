@@ -79,8 +79,7 @@ namespace XML_Windows.BLL
                 pageUrlResponse url = JSM.currentPage;
                 processSitemap.ProcessItem(map, url);
                 savePageUrl(map.MapId, sessionGUID, url);
-                // Throws NullReferenceException if no handler is attached to progressUpdate.
-                progressUpdate("SAVE "+url.url);
+                progressUpdate?.Invoke("SAVE "+url.url);
             }
             JSM.finishReading();
 
@@ -239,7 +238,7 @@ namespace XML_Windows.BLL
         }
         public async Task DownloadImageAsync(string OutputFolder, string Filename)
         {
-            string outputFile = null;
+            string outputFile = OutputFolder + Path.GetFileName(Filename);
 
             HttpResponseMessage response = await httpClient.GetAsync(Filename);
             if (response.IsSuccessStatusCode)
@@ -259,6 +258,7 @@ namespace XML_Windows.BLL
             var options = new ParallelOptions() { MaxDegreeOfParallelism = 5 };
             Parallel.ForEach(Images, options, Image =>
            {
+               DownloadImageAsync(OutputFolder, MapSettings.Domain + Image.PageUrl).Wait();
            }
             );
         }
