@@ -172,14 +172,16 @@ namespace XML_Windows.Tests
                 dal.UpdateUrls(ds);
                 dal.UpdateLastIndexed(user, map);
                 dal.backup(backup);
-                AppDomain.CurrentDomain.SetData("r", string.Join(" ", dal.xml_GetMapCount(user), dal.xml_GetUrlCount(user), dal.xml_GetMaps(user).Count,
+                bool refused = false;
+                try { dal.xml_SaveMapFromSession(user, sessions[0]); } catch (NotSupportedException) { refused = true; }
+                AppDomain.CurrentDomain.SetData("r", string.Join(" ", refused, dal.xml_GetMapCount(user), dal.xml_GetUrlCount(user), dal.xml_GetMaps(user).Count,
                     dal.xml_GetExistingUrlsOLD(map).Count, dal.xml_GetExistingUrls(map).Count, dal.xml_GetExistingImages(map).Count, dal.getLastSession(map) == sessions[0].ToString(),
                     dal.GetPages(map).Tables[0].Rows[0]["Exclude"], dal.getErrors(map, pages[0].pageId.ToString()).Tables[0].Rows.Count, dal.GetImagesForExport(map).Count,
                     dal.GetAllUrlsForExport(map).Read(), dal.xml_GetMap(user, map).LastIndexed > DateTime.Today, dal.xml_UpdateMap(user, maps[0]), dal.xml_DeleteMap(user, maps[1].MapId),
                     new FileInfo(backup).Length > 0));
                 File.Delete(backup);
             });
-            Assert.Equal("2 1 2 1 1 1 True True 0 0 False True True True True", domain.GetData("r"));
+            Assert.Equal("True 2 1 2 1 1 1 True True 0 0 False True True True True", domain.GetData("r"));
             AppDomain.Unload(domain);
         }
 

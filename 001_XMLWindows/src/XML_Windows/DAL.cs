@@ -173,7 +173,7 @@ namespace XML_Windows
                 }
                 doNotify("Applying update 1");
                 SQL = @"CREATE TABLE IF NOT EXISTS [tbl_Maps](
-	                        [MapId] [int] NOT NULL PRIMARY KEY AUTOINCREMENT,
+	                        [MapId] INTEGER NOT NULL PRIMARY KEY AUTOINCREMENT
 	                    
                         );";
                 db.ExecuteNonQuery(CommandType.Text, SQL);
@@ -193,7 +193,7 @@ namespace XML_Windows
                 SQL = @"CREATE TABLE IF NOT EXISTS [tbl_Relationships](
                             SessionGuid [varchar](36),
                             [MapId] [int] NOT NULL,
-                            [Parent] [GUID] NmOT NULL , 
+                            [Parent] [GUID] NOT NULL , 
                             [Child] [GUID] NOT NULL,
 	                        DateAdded [varchar](20) DEFAULT CURRENT_TIMESTAMP,
                             DateUpdated [varchar](20) DEFAULT CURRENT_TIMESTAMP,

@@ -45,7 +45,7 @@ namespace XML_Windows
                     latestVersion = Encoding.UTF8.GetString(results);
                 }
 
-                if (string.Compare(latestVersion, version) > 0)
+                if (new Version(latestVersion.Trim()) > new Version(version.Split('+')[0]))
                 {
                     return false;
                 }

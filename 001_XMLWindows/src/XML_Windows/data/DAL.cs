@@ -15,8 +15,7 @@ namespace XML_Windows.data
     /// <summary>
     /// Data access for the crawler's local SQLite file: schema creation, crawl writes for pages,
     /// images and links, grid editing, export reads and saved site settings. Most statements are
-    /// built fresh on each call, but strCommandtext is a field shared with CheckCreateTables and
-    /// xml_SaveMapFromSession.
+    /// built fresh on each call, but strCommandtext is a field that CheckCreateTables uses.
     /// </summary>
     class DAL : ORM
     {
@@ -30,8 +29,7 @@ namespace XML_Windows.data
       
 
         /// <summary>
-        /// Shared SQL text. CheckCreateTables leaves its last statement here, and
-        /// xml_SaveMapFromSession runs whatever this holds at the time it is called.
+        /// Shared SQL text. CheckCreateTables leaves its last statement here.
         /// </summary>
         string strCommandtext;
         #region "housekeeping"
@@ -1384,7 +1382,7 @@ namespace XML_Windows.data
       
         public bool xml_SaveMapFromSession(string UserId, Guid Guid)
         {
-            IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strCommandtext);
+            IDbCommand cmd = db.createCommand(System.Data.CommandType.StoredProcedure, "usp_SaveMapFromSession");
 
             db.addInParameter(cmd, "@UserID", System.Data.DbType.String, UserId.ToString());
             db.addInParameter(cmd, "@SEssionguid", System.Data.DbType.String, Guid.ToString());
