@@ -11,7 +11,7 @@ Public Class ParserTests
         "<meta property=""og:title"" content=""OG""><meta name=""twitter:card"" content=""summary""><meta name=""generator"" content=""x"">" &
         "<meta name=""robots"" content=""noindex,nofollow""><meta http-equiv=""refresh"" content=""5; url=/next.html"">" &
         "<link rel=""canonical"" href=""/canon.html""></head><body><h1>One</h1><h1>Two</h1><h2>First</h2><h2>Second</h2>" &
-        "<a href=""/a.html"" title=""A"">a</a><a href=""/a.html#top"">again</a><a href=""http://other.test/b"" rel=""external nofollow"">b</a>" &
+        "<a href=""/a.html"" title=""A"">a</a><a href=""/a.html#top"" title=""A"">again</a><a href=""http://other.test/b"" rel=""external nofollow"">b</a>" &
         "<a href=""https://twitter.com/acme"">t</a><a href=""/bad page.html"">bad</a><area href=""/map.html""><iframe src=""/frame.html""></iframe>" &
         "<img src=""/i.png"" alt=""Alt"" title=""It""><img src=""http://other.test/x.png"">" &
         "<p>Mail info@site.test and sales@site.test or call +44 1234 567890</p></body></html>"
