@@ -166,7 +166,12 @@ namespace XML_Windows.Tests
                 }
                 long map = maps[0].MapId;
                 dal.xml_AddImage(map, sessions[0], pages[0].pageId, new htmlimage { Url = "/i.png" });
+                dal.xml_RelationshipsUpdate(sessions[1], maps[1].MapId, pages[1].pageId, pages[1].pageId);
                 dal.xml_RelationshipsUpdate(sessions[0], map, pages[0].pageId, pages[0].pageId);
+                dal.xml_RelationshipsDelete(sessions[0], map);
+                var db = new xml.core.DataBase(new data.ProviderSQLite());
+                IDbCommand deleted = db.createCommand(CommandType.Text, "SELECT Deleted FROM tbl_Relationships WHERE MapId = @MapId");
+                db.addInParameter(deleted, "@MapId", DbType.Int64, maps[1].MapId);
                 DataSet ds = dal.GetPages(map);
                 ds.Tables[0].Rows[0]["Exclude"] = true;
                 dal.UpdateUrls(ds);
@@ -174,14 +179,14 @@ namespace XML_Windows.Tests
                 dal.backup(backup);
                 bool refused = false;
                 try { dal.xml_SaveMapFromSession(user, sessions[0]); } catch (NotSupportedException) { refused = true; }
-                AppDomain.CurrentDomain.SetData("r", string.Join(" ", refused, dal.xml_GetMapCount(user), dal.xml_GetUrlCount(user), dal.xml_GetMaps(user).Count,
+                AppDomain.CurrentDomain.SetData("r", string.Join(" ", refused, db.executeScalar(deleted), dal.xml_GetMapCount(user), dal.xml_GetUrlCount(user), dal.xml_GetMaps(user).Count,
                     dal.xml_GetExistingUrlsOLD(map).Count, dal.xml_GetExistingUrls(map).Count, dal.xml_GetExistingImages(map).Count, dal.getLastSession(map) == sessions[0].ToString(),
                     dal.GetPages(map).Tables[0].Rows[0]["Exclude"], dal.getErrors(map, pages[0].pageId.ToString()).Tables[0].Rows.Count, dal.GetImagesForExport(map).Count,
                     dal.GetAllUrlsForExport(map).Read(), dal.xml_GetMap(user, map).LastIndexed > DateTime.Today, dal.xml_UpdateMap(user, maps[0]), dal.xml_DeleteMap(user, maps[1].MapId),
                     new FileInfo(backup).Length > 0));
                 File.Delete(backup);
             });
-            Assert.Equal("True 2 1 2 1 1 1 True True 0 0 False True True True True", domain.GetData("r"));
+            Assert.Equal("True False 2 1 2 1 1 1 True True 0 0 False True True True True", domain.GetData("r"));
             AppDomain.Unload(domain);
         }
 

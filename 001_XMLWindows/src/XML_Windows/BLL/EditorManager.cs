@@ -84,7 +84,7 @@ namespace XML_Windows.BLL
             JSM.finishReading();
 
             dal.xml_UpdateUrlsDeleted(map.MapId, sessionGUID);
-            dal.xml_RelationshipsDelete(sessionGUID);
+            dal.xml_RelationshipsDelete(sessionGUID, map.MapId);
 
         }
         internal void savePageUrl(long MapId, Guid sessionGuid, pageUrlResponse page)

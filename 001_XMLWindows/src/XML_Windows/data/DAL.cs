@@ -391,17 +391,18 @@ namespace XML_Windows.data
         }
 
         /// <summary>
-        /// Soft-deletes every relationship not written by the given session, across all maps. The
+        /// Soft-deletes every relationship of the map not written by the given session. The
         /// guid is bound as-is, while xml_RelationshipsUpdate stores SessionGuid.ToString(), so
         /// this compares against the provider's binding of a Guid.
         /// </summary>
-        public void xml_RelationshipsDelete(Guid SessionGuid)
+        public void xml_RelationshipsDelete(Guid SessionGuid, long mapId)
         {
             string strSQL = "";
-            strSQL += " UPDATE tbl_Relationships SET deleted = 1 WHERE SessionGuid <> @SessionGuid ";
+            strSQL += " UPDATE tbl_Relationships SET deleted = 1 WHERE SessionGuid <> @SessionGuid AND MapId = @MapId ";
 
             IDbCommand cmd = db.createCommand(System.Data.CommandType.Text, strSQL);
             db.addInParameter(cmd, "@SessionGuid", System.Data.DbType.String, SessionGuid);
+            db.addInParameter(cmd, "@MapId", System.Data.DbType.Int64, mapId);
             db.executeNonQuery(cmd);
         }
 
