@@ -348,7 +348,7 @@ namespace XML_Windows.Tests
         [InlineData(EnumModifiedDate.LastMod, "2019-03-04")]
         [InlineData(EnumModifiedDate.ModifiedDate, "2020-05-06")]
         [InlineData(EnumModifiedDate.TodaysDate, "today")]
-        public void LastmodFollowsTheMapsModifiedDateType(EnumModifiedDate type, string lastmod)
+        public void LastmodFollowsTheMapsModifiedDateTypeAndPubDateIsUtcInTheInvariantCulture(EnumModifiedDate type, string lastmod)
         {
             using (var site = Site())
             {
@@ -360,31 +360,16 @@ namespace XML_Windows.Tests
                 editor.SavePages(pages);
                 map.ModifiedDateType = type;
                 map.ModifiedDate = new DateTime(2019, 3, 4);
-
-                XElement url = UrlEntry(WriteAll(map), map.Domain + At(site, "b.html"));
-                Assert.Equal(lastmod == "today" ? DateTime.Now.ToString("yyyy-MM-dd") : lastmod, (string)url.Element(Sm + "lastmod"));
-            }
-        }
-
-        [Fact]
-        public void RssPubDateIsUtcInTheInvariantCulture()
-        {
-            using (var site = Site())
-            {
-                MapSettings map = NewMap(site.Root);
-                Spider(map);
-                var editor = new EditorManager();
-                DataSet pages = editor.GetPages(map.MapId);
-                Row(pages, At(site, "b.html"))["DateModified"] = "2020-05-06";
-                editor.SavePages(pages);
                 CultureInfo culture = CultureInfo.CurrentCulture;
                 CultureInfo.CurrentCulture = new CultureInfo("fr-FR");
-                try
-                {
-                    string pubDate = new DateTime(2020, 5, 6).ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss", CultureInfo.InvariantCulture) + " Z";
-                    Assert.Contains("<pubDate>" + pubDate + "</pubDate>", File.ReadAllText(WriteAll(map) + "rss.xml"));
-                }
+                string output;
+                try { output = WriteAll(map); }
                 finally { CultureInfo.CurrentCulture = culture; }
+
+                XElement url = UrlEntry(output, map.Domain + At(site, "b.html"));
+                Assert.Equal(lastmod == "today" ? DateTime.Now.ToString("yyyy-MM-dd") : lastmod, (string)url.Element(Sm + "lastmod"));
+                string pubDate = new DateTime(2020, 5, 6).ToUniversalTime().ToString("ddd, dd MMM yyyy HH:mm:ss", CultureInfo.InvariantCulture) + " Z";
+                Assert.Contains("<pubDate>" + pubDate + "</pubDate>", File.ReadAllText(output + "rss.xml"));
             }
         }
     }
