@@ -52,7 +52,7 @@ namespace XML_Windows.FTP
                 using (FluentFTP.FtpClient client = createClient())
                 using (System.IO.FileStream fileStream = System.IO.File.OpenRead(localFile))
                 {
-                    client.Upload(fileStream, remoteFile, FtpRemoteExists.Overwrite);
+                    client.UploadStream(fileStream, remoteFile, FtpRemoteExists.Overwrite);
                 }
             }
             catch (Exception e)
@@ -118,7 +118,7 @@ namespace XML_Windows.FTP
             {
                 foreach(var item in client.GetListing(directory))
                 {
-                    if(item.Type == FtpFileSystemObjectType.Directory)
+                    if(item.Type == FtpObjectType.Directory)
                     {
                         list.Add(item.Name);
                     }
