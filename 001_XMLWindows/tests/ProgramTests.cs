@@ -168,7 +168,8 @@ namespace XML_Windows.Tests
                 using (var app = new App(site.Root, output))
                 {
                     app.Window.Click("btnSpider");
-                    Until(() => app.Window.Text("txtUrls") != "");
+                    // The count and the address list of a page are set one after the other; the list is the later.
+                    Until(() => app.Window.Text("txtProgress").StartsWith(site.Root));
                     app.Window.Click("btnCancel");
                     Until(() => app.Window.Enabled("btnSpider"));
 

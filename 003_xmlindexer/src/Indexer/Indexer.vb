@@ -48,6 +48,8 @@ Namespace Indexer
                 If running.Count = 0 Then Exit Do
 
                 Task.WaitAny(running.ToArray(), 100)
+                ' A page that came in after StopIndexing is left out, and reports no progress.
+                If _stop Then Exit Do
                 For Each t As Task(Of xml.core.IndexerUrlNew) In running.FindAll(Function(x) x.IsCompleted)
                     running.Remove(t)
                     Processed(t.Result)
