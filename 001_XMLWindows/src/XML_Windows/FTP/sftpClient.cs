@@ -33,11 +33,11 @@ namespace XML_Windows.FTP
 
         private SftpClient createClient()
         {
-            ConnectionInfo connnection = new ConnectionInfo(host,
+            ConnectionInfo connection = new ConnectionInfo(host,
                     _port, user,
                     new PasswordAuthenticationMethod(user, pass));
 
-            SftpClient client = new SftpClient(connnection);
+            SftpClient client = new SftpClient(connection);
             client.Connect();
             return client;
         }
