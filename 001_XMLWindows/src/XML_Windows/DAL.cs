@@ -156,7 +156,7 @@ namespace XML_Windows
             string SQL ="";
             // This flag keeps each run to at most one backup, taken just before the first upgrade
             // that actually applies.
-            bool doNeedBackup = false;
+            bool backupDone = false;
 
             //Get data variables
             Database db = xml.indexer.Connection.DAL.CreateDatabase();
@@ -167,9 +167,9 @@ namespace XML_Windows
             if (currentVersion < 1)
             {
                 //Create backup file
-                if (!doNeedBackup)
+                if (!backupDone)
                 {
-                    doNeedBackup = doBackup();
+                    backupDone = doBackup();
                 }
                 doNotify("Applying update 1");
                 SQL = @"CREATE TABLE IF NOT EXISTS [tbl_Maps](
@@ -185,9 +185,9 @@ namespace XML_Windows
             if (currentVersion < 2)
             {
                 //Create backup file
-                if (!doNeedBackup)
+                if (!backupDone)
                 {
-                    doNeedBackup = doBackup();
+                    backupDone = doBackup();
                 }
                 doNotify("Applying update 2");
                 SQL = @"CREATE TABLE IF NOT EXISTS [tbl_Relationships](
@@ -206,9 +206,9 @@ namespace XML_Windows
             if (currentVersion < 3)
             {
                 //Create backup file
-                if (!doNeedBackup)
+                if (!backupDone)
                 {
-                    doNeedBackup = doBackup();
+                    backupDone = doBackup();
                 }
                 doNotify("Applying update 3");
                 SQL = @"ALTER TABLE [tbl_System] 
