@@ -253,7 +253,7 @@ namespace XML_Windows.BLL
             }
 
         }
-        public void DonwloadImages(string OutputFolder, MapSettings MapSettings, List<MapUrl> Images)
+        public void DownloadImages(string OutputFolder, MapSettings MapSettings, List<MapUrl> Images)
         {
             var options = new ParallelOptions() { MaxDegreeOfParallelism = 5 };
             Parallel.ForEach(Images, options, Image =>
