@@ -30,8 +30,7 @@ namespace XML_Windows.apiControllers
         {
             var url = String.Format("/api/captcha/isTokenValid?token={0}&response={1}",token, letters);
             apiController.baseUrl = "https://localhost:44376";
-            var result = apiController.get<Boolean>(url);
-            return result;
+            return apiController.get<Boolean>(url);
         }
     }
 }

@@ -29,29 +29,22 @@ namespace XML_Windows.apiControllers
             // text/plain default.
             var data = new StringContent(JsonConvert.SerializeObject(body));
             data.Headers.ContentType.MediaType = "application/json";
-            var uri = new Uri(baseUrl + url);
 
-            var requestMessage = new HttpRequestMessage()
+            return new HttpRequestMessage()
             {
                 RequestUri = new Uri(baseUrl + url),
                 Method = new HttpMethod("POST"),
                 Content = data
             };
-
-            return requestMessage;
         }
 
         private static HttpRequestMessage getRequest(string url)
         {
-            var uri = new Uri(baseUrl + url);
-
-            var requestMessage = new HttpRequestMessage()
+            return new HttpRequestMessage()
             {
                 RequestUri = new Uri(baseUrl + url),
                 Method = new HttpMethod("GET")
             };
-
-            return requestMessage;
         }
 
         public static T get<T>(string url)
@@ -66,7 +59,7 @@ namespace XML_Windows.apiControllers
         /// </summary>
         public static T get<T>(string url, string captchaToken, string response)
         {
-            var requestMessage = (getRequest(url));
+            var requestMessage = getRequest(url);
             requestMessage.Headers.Add("captcha_token", captchaToken + ":" + response);
             return doRequest<T>(requestMessage);
         }
@@ -98,7 +91,7 @@ namespace XML_Windows.apiControllers
                 MemoryStream ms = new MemoryStream();
                 stream.CopyTo(ms);
                 ms.Position = 0;
-                return (new Bitmap(ms));
+                return new Bitmap(ms);
             }
         }
         /// <summary>
