@@ -23,9 +23,7 @@ public class PingController
             result = wc.DownloadString("https://xmlsitemapgenerator.org/free/getPingServices.aspx");
         }
 
-        var pingsJson = JsonConvert.DeserializeObject<List<PingUrl>>(result);
-
-        return pingsJson;
+        return JsonConvert.DeserializeObject<List<PingUrl>>(result);
     }
 
     /// <summary>
@@ -46,7 +44,6 @@ public class PingController
             ServicePointManager.Expect100Continue = false;
 
             HttpWebRequest request;
-            string contentResponse;
 
             if (ping.Type == EnumPingType.HTTP_GCSE)
             {
@@ -88,8 +85,6 @@ public class PingController
             // as 999. Only other non-200 statuses reach the else branch below.
             resp = (HttpWebResponse)request.GetResponse();
 
-            contentResponse = "";
-
             if (resp != null)
             {
                 if (resp.StatusCode == HttpStatusCode.OK)
@@ -128,7 +123,6 @@ public class PingController
                 }
                 else
                 {
-                    var msg = resp.StatusCode.ToString() + " - " + resp.StatusDescription + "\r\n\r\n" + contentResponse;
                     r.responseCode = (int)resp.StatusCode;
                     r.responseMessage = resp.StatusDescription;
                 }

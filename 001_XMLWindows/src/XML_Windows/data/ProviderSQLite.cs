@@ -36,9 +36,7 @@ namespace XML_Windows.data
             }
 
             // The connection is returned unopened, and the caller owns opening and disposing it.
-            SQLiteConnection conn = new SQLiteConnection(string.Format("Data Source={0}; Version = 3;",dataPath));
-
-            return conn;
+            return new SQLiteConnection(string.Format("Data Source={0}; Version = 3;",dataPath));
         }
 
         IDbDataAdapter xml.core.iDatabaseProvider.CreateDataAdapter(IDbCommand selectCommand, IDbCommand insertCommand,
