@@ -150,9 +150,9 @@ public class PingController
 
     /// <summary>
     /// Reads the name and value members of an XML-RPC response struct, matching names
-    /// case-insensitively. Members that are absent leave Msg and Error1 unchanged.
+    /// case-insensitively. Members that are absent leave Msg and flError unchanged.
     /// </summary>
-    private static void ReadXml(string xml, ref string Msg, ref bool Error1)
+    private static void ReadXml(string xml, ref string Msg, ref bool flError)
     {
         var doc = new XmlDocument();
         doc.LoadXml(xml);
@@ -166,7 +166,7 @@ public class PingController
             {
                 case "flerror":
                     x = n.SelectSingleNode("value/boolean");
-                    if (!bool.TryParse(x.InnerText, out Error1)) Error1 = x.InnerText.Trim() == "1";
+                    if (!bool.TryParse(x.InnerText, out flError)) flError = x.InnerText.Trim() == "1";
                     break;
                 case "message":
                     x = n.SelectSingleNode("value");
