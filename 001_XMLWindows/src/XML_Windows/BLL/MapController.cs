@@ -10,9 +10,9 @@ namespace XML_Windows.BLL
         data.DAL dal = new data.DAL();
 
 
-        public void UpdateLastIndexed(string USerId, long MapId)
+        public void UpdateLastIndexed(string UserId, long MapId)
         {
-            dal.UpdateLastIndexed(USerId, MapId);
+            dal.UpdateLastIndexed(UserId, MapId);
         }
 
         /// <summary>
@@ -32,9 +32,9 @@ namespace XML_Windows.BLL
             return map.MapId;
         }
 
-        public bool DeleteMap(string USerId, long MapId)
+        public bool DeleteMap(string UserId, long MapId)
         {
-            return dal.xml_DeleteMap(USerId, MapId);
+            return dal.xml_DeleteMap(UserId, MapId);
         }
 
        
