@@ -23,9 +23,7 @@ public class PingController
             result = wc.DownloadString("https://xmlsitemapgenerator.org/free/getPingServices.aspx");
         }
 
-        var pingsJson = JsonConvert.DeserializeObject<List<PingUrl>>(result);
-
-        return pingsJson;
+        return JsonConvert.DeserializeObject<List<PingUrl>>(result);
     }
 
     /// <summary>
@@ -46,7 +44,6 @@ public class PingController
             ServicePointManager.Expect100Continue = false;
 
             HttpWebRequest request;
-            string contentResponse;
 
             if (ping.Type == EnumPingType.HTTP_GCSE)
             {
@@ -88,8 +85,6 @@ public class PingController
             // as 999. Only other non-200 statuses reach the else branch below.
             resp = (HttpWebResponse)request.GetResponse();
 
-            contentResponse = "";
-
             if (resp != null)
             {
                 if (resp.StatusCode == HttpStatusCode.OK)
@@ -128,7 +123,6 @@ public class PingController
                 }
                 else
                 {
-                    var msg = resp.StatusCode.ToString() + " - " + resp.StatusDescription + "\r\n\r\n" + contentResponse;
                     r.responseCode = (int)resp.StatusCode;
                     r.responseMessage = resp.StatusDescription;
                 }
@@ -156,9 +150,9 @@ public class PingController
 
     /// <summary>
     /// Reads the name and value members of an XML-RPC response struct, matching names
-    /// case-insensitively. Members that are absent leave Msg and Error1 unchanged.
+    /// case-insensitively. Members that are absent leave Msg and flError unchanged.
     /// </summary>
-    private static void ReadXml(string xml, ref string Msg, ref bool Error1)
+    private static void ReadXml(string xml, ref string Msg, ref bool flError)
     {
         var doc = new XmlDocument();
         doc.LoadXml(xml);
@@ -172,7 +166,7 @@ public class PingController
             {
                 case "flerror":
                     x = n.SelectSingleNode("value/boolean");
-                    if (!bool.TryParse(x.InnerText, out Error1)) Error1 = x.InnerText.Trim() == "1";
+                    if (!bool.TryParse(x.InnerText, out flError)) flError = x.InnerText.Trim() == "1";
                     break;
                 case "message":
                     x = n.SelectSingleNode("value");
