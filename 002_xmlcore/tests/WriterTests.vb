@@ -58,7 +58,7 @@ Public Class WriterTests
         Next
         json.FinishWriting()
 
-        Dim writers As iWriter() = {New SitemapXmlWRiter, New SitemapRssWriter, New SitemapTextWriter, New SitemapHtmlWriter, New ReportSitemapWriter,
+        Dim writers As iWriter() = {New SitemapXmlWriter, New SitemapRssWriter, New SitemapTextWriter, New SitemapHtmlWriter, New ReportSitemapWriter,
                                     New ReportWriter, New ReportLinkWriter, New ReportSeoTitles, New ReportSeoWriter}
         For Each w In writers
             Await w.Start(Map(), folder, Path.GetDirectoryName(GetType(pageParser).Assembly.Location) & Path.DirectorySeparatorChar)
@@ -118,7 +118,7 @@ Public Class WriterTests
 
     Private Async Function SitemapXml(map As MapSettings, ParamArray pages As pageUrlResponse()) As Task(Of XElement)
         Dim folder = NewFolder()
-        Dim w As New SitemapXmlWRiter
+        Dim w As New SitemapXmlWriter
         Await w.Start(map, folder, "")
         For Each p In pages
             Await w.writeItem(p)

@@ -168,7 +168,7 @@ Namespace Services
             Dim templateFolder = home & "\site\wwwroot\templates\"
             progressUpdateHandler("TEMPLATE - " & templateFolder)
 
-            Dim xmlWriter As New SitemapXmlWRiter
+            Dim xmlWriter As New SitemapXmlWriter
             Dim rssWriter As New SitemapRssWriter
             Dim plainTextWriter As New SitemapTextWriter
             Dim htmlWriter As New SitemapHtmlWriter

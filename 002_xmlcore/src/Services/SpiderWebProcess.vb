@@ -195,7 +195,7 @@ Namespace Services
                 ' the path starts at "\site".
                 Dim templateFolder As String = home & "\site\wwwroot\templates\"
                 Trace.TraceInformation("TEMPLATE - " & templateFolder)
-                Dim sitemapXmlWriter As New SitemapXmlWRiter()
+                Dim sitemapXmlWriter As New SitemapXmlWriter()
                 Dim sitemapRssWriter As New SitemapRssWriter()
                 Dim sitemapTextWriter As New SitemapTextWriter
                 Dim sitemapHtmlWriter As New SitemapHtmlWriter

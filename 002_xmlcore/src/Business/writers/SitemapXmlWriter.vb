@@ -8,7 +8,7 @@ Namespace Business.writers
 ''' Writes one sitemap.xml per run: Start opens the urlset root, writeItem adds one url element per
 ''' page, and Finish closes the root and the file.
 ''' </summary>
-Public Class SitemapXmlWRiter
+Public Class SitemapXmlWriter
     Implements iWriter
 
     Dim strComment As String = "Created using pagemapper.example - Free HTML, RSS and FenbeNex"
