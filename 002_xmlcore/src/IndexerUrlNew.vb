@@ -116,7 +116,7 @@ Public Class IndexerUrlNew
 
     ''' <summary>
     ''' Parsed from _Html after Html has been assigned, and Nothing before that, so this must only
-    ''' be read once DownloadAsnc has run. A parse failure gives an empty document node, so the
+    ''' be read once DownloadAsync has run. A parse failure gives an empty document node, so the
     ''' XPath queries below find nothing instead of throwing.
     ''' </summary>
     Private ReadOnly Property HtmlDocument() As HtmlNode
@@ -975,11 +975,11 @@ Public Class IndexerUrlNew
         Return Nothing
     End Function
 
-    Private Async Function DownloadAsnc(downloadcontent As Boolean, timeOutSeconds As Integer) As Task(Of Boolean)
+    Private Async Function DownloadAsync(downloadcontent As Boolean, timeOutSeconds As Integer) As Task(Of Boolean)
 
         Try
 
-            Dim page As Http.PageResponse = Await Http.httpClientManager.getPageAsnc(PageUrlAbsolute, downloadcontent, timeOutSeconds)
+            Dim page As Http.PageResponse = Await Http.httpClientManager.getPageAsync(PageUrlAbsolute, downloadcontent, timeOutSeconds)
 
             DateModified = page.Modified
 
@@ -1046,7 +1046,7 @@ Public Class IndexerUrlNew
             ' are ignored.
             isHomePage = (Map.StartUrl.TrimEnd("/").ToLower = PageUrlAbsolute.TrimEnd("/").ToLower)
 
-            Await Me.DownloadAsnc(isInthisSite, timeoutSeconds)
+            Await Me.DownloadAsync(isInthisSite, timeoutSeconds)
 
 
             Select Case StatusId
@@ -1118,7 +1118,7 @@ Public Class IndexerUrlNew
 
         processModifiedDate()
 
-        Await ExtractMetaDataAync() 'make mappage object else use progress
+        Await ExtractMetaDataAsync() 'make mappage object else use progress
 
         If isNoFollow = False Then
             'download links
@@ -1136,13 +1136,13 @@ Public Class IndexerUrlNew
     ''' Contains no Await, so it completes before returning. The configured title element takes
     ''' priority over &lt;title&gt;.
     ''' </summary>
-    Private Async Function ExtractMetaDataAync() As Task
+    Private Async Function ExtractMetaDataAsync() As Task
 
         Dim x As HtmlNode = HtmlDocument.SelectSingleNode("//" & Map.PageTitleElement)
 
         If x IsNot Nothing Then
             ' If neither element is found, PageTitle keeps the HTTP response description set in
-            ' DownloadAsnc.
+            ' DownloadAsync.
             PageTitle = x.InnerText
         Else
             x = HtmlDocument.SelectSingleNode("//title")

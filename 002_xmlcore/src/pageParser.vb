@@ -120,7 +120,7 @@ Public Class pageParser
                 Dim c As New List(Of Task)
 
                 Await extracthTags()
-                Await ExtractMetaDataAync()
+                Await ExtractMetaDataAsync()
                 Await ExtractRobotsTag()
                 GetCanonicalUrl()
                 Await ExtractEmails()
@@ -189,7 +189,7 @@ Public Class pageParser
 
 
     End Function
-    Private Async Function ExtractMetaDataAync() As Task
+    Private Async Function ExtractMetaDataAsync() As Task
 
         Dim nTitle As HtmlAgilityPack.HtmlNode = _HtmlDocument.SelectSingleNode("//title")
         If Not nTitle Is Nothing Then

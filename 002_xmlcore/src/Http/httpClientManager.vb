@@ -38,7 +38,7 @@ Namespace Http
         ''' <summary>
         ''' A GET that reports a 3xx code with its Location as RedirectUrl instead of following it.
         ''' </summary>
-        Public Shared Async Function getPageAsnc(url As String, downloadContent As Boolean, timeoutSeconds As Integer) As Task(Of PageResponse)
+        Public Shared Async Function getPageAsync(url As String, downloadContent As Boolean, timeoutSeconds As Integer) As Task(Of PageResponse)
 
             Dim started As Date = Date.Now
             Dim page As New PageResponse
