@@ -246,7 +246,7 @@ Public Class Helpers
     ''' <summary>
     ''' True when url (relative, or absolute) is on the host of pageUrl, www ignored as geturl does.
     ''' </summary>
-    Friend Shared Function isInthisSite2(pageUrl As String, url As String) As Boolean
+    Friend Shared Function isOnPageHost(pageUrl As String, url As String) As Boolean
         Dim _Base As Uri = New Uri(pageUrl)
         Dim _url As Uri = New Uri(_Base, url)
         Return _Base.Authority.Replace("www.", "").ToLower = _url.Authority.Replace("www.", "").ToLower

@@ -254,7 +254,7 @@ Public Class IndexerUrlNew
         If Map.obeyCanonicalUrl = True Then
 
             'is it the same domain?
-            If Helpers.isInthisSite2(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
+            If Helpers.isOnPageHost(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
                 'canonicals match good
                 If Me.PageUrlAbsolute.ToLower = strCanonicalUrl.ToLower Then
                     LogEvent(PageUrl, logItemState.information, "Canonical url matched: " & strCanonicalUrl)
@@ -281,7 +281,7 @@ Public Class IndexerUrlNew
         'canonicals not to be followed
 
         'is it the same domain?
-        If Helpers.isInthisSite2(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
+        If Helpers.isOnPageHost(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
             'canonicals match good
             If Me.PageUrlAbsolute.ToLower = strCanonicalUrl.ToLower Then
                 LogEvent(PageUrl, logItemState.information, "Canonical url matched: " & strCanonicalUrl)
@@ -701,7 +701,7 @@ Public Class IndexerUrlNew
         If ReadAttributeValue(node, "content", content) = True Then
             Dim contenturl As String = parseRefresh(content)
             If Helpers.isValidUrl(contenturl) Then
-                If Helpers.isInthisSite2(Me.PageUrlAbsolute, contenturl) Then
+                If Helpers.isOnPageHost(Me.PageUrlAbsolute, contenturl) Then
                     LogEvent(PageUrl, logItemState.information, "Meta refresh url internal: " & contenturl)
                     addChildUrl(contenturl)
                 Else
