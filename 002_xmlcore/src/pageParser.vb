@@ -37,7 +37,7 @@ Public Class pageParser
             Next
         End If
         Dim p As parsedUrl = geturl(_Url, url)
-        _pageUrlContent.canonnicalUrl = p.url
+        _pageUrlContent.canonicalUrl = p.url
     End Sub
     Public Sub javascriptCheck()
         Dim processHTML = _html.ToLower()

@@ -32,7 +32,7 @@ Public Class ParserTests
         Assert.Equal({"First"}, pr.getAttributeValues("h2"))
         Assert.True(pr.NoIndex And pr.NoFollow And pr.isRedirect)
         Assert.Equal("http://site.test/next.html", pr.RedirectUrl)
-        Assert.Equal("http://site.test/canon.html", pr.canonnicalUrl)
+        Assert.Equal("http://site.test/canon.html", pr.canonicalUrl)
         Dim links = pr.links.OrderBy(Function(l) l.Url).Select(Function(l) $"{l.Url} {l.tag} {l.isInternal} {l.noFollow}")
         Assert.Equal({"http://other.test/b a False True", "http://site.test/a.html a True False", "http://site.test/frame.html iFrame True False",
                       "http://site.test/map.html area True False", "https://twitter.com/acme a False False"}, links)
@@ -46,7 +46,7 @@ Public Class ParserTests
         Dim pr As New pageUrlResponse With {.Url = "http://site.test/p", .pagecontent = "<p>plain</p><meta http-equiv=""refresh"" content=""0"">"}
         Await New pageParser().ParseFullPage(pr)
         Assert.False(pr.NoIndex Or pr.NoFollow)
-        Assert.Equal("http://site.test/p", pr.canonnicalUrl)
+        Assert.Equal("http://site.test/p", pr.canonicalUrl)
         Assert.True(pr.isRedirect)
         Assert.Equal("http://site.test/p", pr.RedirectUrl)
         Assert.Empty(pr.links)

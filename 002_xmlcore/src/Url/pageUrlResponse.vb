@@ -17,7 +17,7 @@ Public Class pageUrlResponse
     Public Property Url As String = "" Implements iUrl.Url
     Public Property pageId As Guid
     Public Property contentType As String = ""
-    <JsonIgnore()> Public Property canonnicalUrl As String = ""
+    <JsonIgnore()> Public Property canonicalUrl As String = ""
     <JsonIgnore()> Public Property NoIndex As Boolean = False
     <JsonIgnore()> Public Property NoFollow As Boolean = False
     <JsonIgnore()> Public Property requiresJavascript As Boolean = False
