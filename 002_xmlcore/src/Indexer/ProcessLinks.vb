@@ -43,15 +43,15 @@ End Property
     Dim maxResponseCode As Integer = 0
 
 
-    Dim blnIsIntialised As Boolean = False
+    Dim blnIsInitialised As Boolean = False
     Private Async Function Initialise(map As Maps.MapSettings) As Task
-        blnIsIntialised = True
+        blnIsInitialised = True
     End Function
 
     Public Async Function processItem(map As Maps.MapSettings, page As Url.pageUrlResponse) As Task Implements iProcessor.processItem
         
         ' Initialise runs only on the first call.
-        If Not blnIsIntialised Then
+        If Not blnIsInitialised Then
             await Initialise(map)
         End If
 
