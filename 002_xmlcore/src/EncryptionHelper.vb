@@ -29,13 +29,13 @@ Public Class EncryptionHelper
 
     Public Shared Function CreateHash(value As String, salt As String) As String
         value = value.ToLower
-        Using myRijndaelManaged As MD5 = MD5.Create()
+        Using hasher As MD5 = MD5.Create()
             Dim byteArray() As Byte = Encoding.ASCII.GetBytes(value & "-" & salt)
-            Dim EncryptedOutput() As Byte = myRijndaelManaged.ComputeHash(byteArray)
+            Dim hashBytes() As Byte = hasher.ComputeHash(byteArray)
 
             Dim s As New StringBuilder
-            For n = 0 To EncryptedOutput.Length - 1
-                s.Append(EncryptedOutput(n).ToString("X2"))
+            For n = 0 To hashBytes.Length - 1
+                s.Append(hashBytes(n).ToString("X2"))
             Next
             Return s.ToString
         End Using
