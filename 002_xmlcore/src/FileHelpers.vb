@@ -78,9 +78,7 @@ Public Class FileHelpers
             filename = filename.ToLower
             Dim dir As New MapWriters.FileManager
             Dim json As String = Await dir.GetFile(filename)
-            Dim output As T
-            output = JsonConvert.DeserializeObject(Of T)(json)
-            Return output
+            Return JsonConvert.DeserializeObject(Of T)(json)
         Catch ex As Exception
             Throw
         End Try

@@ -43,12 +43,9 @@ Namespace Emailer
             ' The name reaches Regex unescaped and is read as a pattern; "$" in the value is doubled
             ' so it stays literal. Case is ignored, so "name" also replaces "-NAME-".
             Dim pattern As String = "-" & propertyName & "-"
-            Dim NewContent As String
 
             Dim r As Regex = New Regex(pattern, RegexOptions.IgnoreCase)
-            NewContent = r.Replace(Content, propertyValue.Replace("$", "$$"))
-
-            Return NewContent
+            Return r.Replace(Content, propertyValue.Replace("$", "$$"))
         End Function
 
         ''' <summary>

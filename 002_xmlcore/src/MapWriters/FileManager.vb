@@ -102,7 +102,7 @@ Public Class FileManager
         Dim strFile As String = Await fm.GetFile(filename)
 
 
-        Return CType(Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(strFile), T)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(strFile)
 
 
     End Function
