@@ -124,7 +124,6 @@ Public Class IndexerUrlNew
             If isNewHtml = True Then
 
                 Dim doc As HtmlAgilityPack.HtmlDocument = New HtmlAgilityPack.HtmlDocument()
-                Dim _htmlWeb As HtmlWeb = New HtmlWeb()
 
                 Try
                     doc.LoadHtml(_Html)
@@ -197,8 +196,6 @@ Public Class IndexerUrlNew
 
                 newsettingsurl = newsettingsurl & path
                 Map.StartUrl = newsettingsurl
-
-                Dim url As String = XUrl.PathAndQuery
 
             Else
                 LogEvent(PageUrl, logItemState.warning, "Redirect was in an external domain.")
@@ -982,8 +979,6 @@ Public Class IndexerUrlNew
             Dim page As Http.PageResponse = Await Http.httpClientManager.getPageAsync(PageUrlAbsolute, downloadcontent, timeOutSeconds)
 
             DateModified = page.Modified
-
-            Dim x As String = DateModified
 
             Html = page.PageContent
             StatusId = page.ResponseCode

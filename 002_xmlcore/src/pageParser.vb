@@ -117,8 +117,6 @@ Public Class pageParser
 
             If Not _HtmlDocument Is Nothing Then
 
-                Dim c As New List(Of Task)
-
                 Await extracthTags()
                 Await ExtractMetaDataAsync()
                 Await ExtractRobotsTag()
@@ -282,7 +280,6 @@ Public Class pageParser
 
 
                                                  If p.isValid Then
-                                                     Dim url As String = p.url.ToLower
 
 
                                                      Dim link As New htmlimage

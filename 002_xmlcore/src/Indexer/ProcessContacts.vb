@@ -69,9 +69,6 @@ Public Class ProcessContacts
 
         Next
 
-        Dim parallelOptions As New ParallelOptions()
-        parallelOptions.MaxDegreeOfParallelism = 5
-
     End Sub
     ''' <summary>
     ''' Each pattern is anchored at both ends, so a profile URL with a trailing slash, query string

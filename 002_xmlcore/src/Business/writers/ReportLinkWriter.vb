@@ -98,8 +98,6 @@ Namespace Business.writers
 
                 Dim okField As Boolean = True
 
-                Dim level As String = ReportHelpers.getLogLevel(page.responseCode)
-
                 Dim badrows As New StringBuilder
                 If imageerror > 0 Or imgerror > 0 Then
                     badrows.Append("<table height=""auto"">")
@@ -124,7 +122,6 @@ Namespace Business.writers
                 If imageerror > 0 Or imgerror > 0 Then badrows.Append("</table>")
 
                 If okField = True Then
-                    Dim summary As String = page.responseCode & " " & page.responseDescription
                     Dim row As String = String.Format(rowTemplate, WebUtility.HtmlEncode(Convert.ToString(page.Url)), badrows.ToString())
                     Await writeToStream(row)
                 End If

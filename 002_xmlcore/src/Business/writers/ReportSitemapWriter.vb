@@ -93,8 +93,6 @@ Namespace Business.writers
                 Dim row As String = String.Format(rowTemplate, WebUtility.HtmlEncode(Convert.ToString(page.Url)), ReportHelpers.getCssItem(state), WebUtility.HtmlEncode(code), ReportHelpers.getCssItem(page.sitemap), blog.ToString())
                 Await writeToStream(row)
 
-                Dim x As Integer = icounter Mod 50
-
             Catch ex As Exception
                 If stream IsNot Nothing Then writeToStream("<!-- ERROR - " + ex.Message + "-->").Wait()
                 Logging.LogEvent("ERROR REPORT SITEMAP WriteItem - " + ex.Message)

@@ -85,8 +85,6 @@ Namespace Business.writers
                 Dim data As String = String.Format(strRow, WebUtility.HtmlEncode(url), WebUtility.HtmlEncode(strTitle))
                 Await writeToStream(data)
 
-                Dim remainder As Integer = icounter Mod 50
-
             Catch ex As Exception
                 ' A failed entry leaves an HTML comment in its place and then logs the message, so
                 ' later entries still follow in order.

@@ -132,8 +132,6 @@ Namespace Business.writers
 
                 Await writer.WriteEndElementAsync
 
-                Dim i As Integer = icounter Mod 50
-
 
             Catch ex As Exception
                 If writer IsNot Nothing Then writer.WriteComment("ERROR - " & ex.Message)

@@ -55,7 +55,6 @@ Namespace Business.writers
                     ' adds no byte-order mark, so the file holds only the address lines.
                     Dim bytes = System.Text.Encoding.UTF8.GetBytes(content)
                     stream.Write(bytes, 0, bytes.Length)
-                    Dim i = icounter Mod 50
                 Catch ex As Exception
                     Logging.LogEvent("ERROR REPORT Txt WriteItem - " & ex.Message)
                 End Try

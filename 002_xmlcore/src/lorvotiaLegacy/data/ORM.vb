@@ -142,7 +142,6 @@ Namespace lorvotiaLegacy.data
                             ElseIf type Is GetType(Guid) And prop.PropertyType Is GetType(String) Then
                                 prop.SetValue(retval, val.ToString, Nothing)
                             Else
-                                Dim sv As String = val.ToString
                                 prop.SetValue(retval, val, Nothing)
                             End If
 
@@ -198,7 +197,6 @@ Namespace lorvotiaLegacy.data
                                 prop.SetValue(retval, Convert.ToBoolean(val), Nothing)
 
                             Else
-                                Dim sv As String = val.ToString
                                 ' Any other pairing needs a value that fits the property type.
                                 ' Otherwise SetValue throws and the Catch drops it.
                                 prop.SetValue(retval, val, Nothing)
@@ -226,7 +224,6 @@ Namespace lorvotiaLegacy.data
                 Dim propertyName As String = rd("configItem").ToString
                 Dim propinfo As PropertyInfo = t.GetProperty(propertyName)
                 If Not propinfo Is Nothing Then
-                    Dim propType As Type = propinfo.PropertyType()
                     Dim val As Object = rd("configvalue")
 
                     If val Is DBNull.Value Then
