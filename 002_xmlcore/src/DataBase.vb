@@ -26,7 +26,7 @@ Public Class DataBase
     End Function
 
     '-------------------------------------
-    '       47. add in parameter
+    '       add in parameter
     '-------------------------------------
     Public Sub addInParameter(ByVal command As IDbCommand, ByVal name As String, ByVal type As DbType, ByVal value As Object)
         ' Nothing is passed on as DBNull.Value, because SqlClient treats a null Value as not
@@ -47,7 +47,7 @@ Public Class DataBase
     End Sub
 
     '-------------------------------------
-    '       49. add in parameter
+    '       add in parameter
     '-------------------------------------
     Private Sub addInParameter(ByVal command As IDbCommand, ByVal name As String, ByVal type As DbType, ByVal value As Object, ByVal sourceColumn As String)
 
@@ -61,7 +61,7 @@ Public Class DataBase
     End Sub
 
     '-------------------------------------
-    '       57. execute NonQuery
+    '       execute NonQuery
     '-------------------------------------
     Public Function executeNonQuery(ByVal command As IDbCommand) As Integer
 
@@ -81,7 +81,7 @@ Public Class DataBase
     End Function
 
     '-------------------------------------
-    '      58. execute Scalar
+    '       execute Scalar
     '-------------------------------------
     Public Function executeScalar(ByVal command As IDbCommand) As Object
         Try
@@ -96,7 +96,7 @@ Public Class DataBase
     End Function
 
     '-------------------------------------
-    '       59. execute Reader
+    '       execute Reader
     '-------------------------------------
     Public Function executeReader(ByVal command As IDbCommand) As IDataReader
         Try
@@ -113,7 +113,7 @@ Public Class DataBase
     End Function
 
     '-------------------------------------
-    '       61. execute DataSet
+    '       execute DataSet
     '-------------------------------------
     Public Function executeDataset(ByVal command As IDbCommand) As DataSet
         Try
@@ -132,7 +132,7 @@ Public Class DataBase
     End Function
 
     '-------------------------------------
-    '       79. save DataSet
+    '       save DataSet
     '-------------------------------------
     Public Function saveDataSet(ByVal ds As DataSet, ByVal insertCommand As IDbCommand, ByVal updateCommand As IDbCommand, ByVal deleteCommand As IDbCommand) As Integer
 
