@@ -84,7 +84,7 @@ Namespace Business.writers
             Try
 
                 ' Codes of 400 and above are client and server errors.
-                Dim imageerror As Integer = (From p In page.links
+                Dim linkerror As Integer = (From p In page.links
                     Where p.responseCode > 399
                     Select p).Count
 
@@ -94,15 +94,15 @@ Namespace Business.writers
 
 
                 ' Pages with no failing links or images get no row.
-                If imageerror = 0 And imgerror = 0 Then Return
+                If linkerror = 0 And imgerror = 0 Then Return
 
                 Dim okField As Boolean = True
 
                 Dim badrows As New StringBuilder
-                If imageerror > 0 Or imgerror > 0 Then
+                If linkerror > 0 Or imgerror > 0 Then
                     badrows.Append("<table height=""auto"">")
                 End If
-                If imageerror > 0 Then
+                If linkerror > 0 Then
                     For Each item In page.links
                         If item.responseCode > 399 Then
                             badrows.Append(String.Format(itemTemplate, ReportHelpers.getCssItemResponseCode(item.responseCode), WebUtility.HtmlEncode(Convert.ToString(item.Url)), item.responseCode, WebUtility.HtmlEncode(Convert.ToString(item.responseDescription))))
@@ -119,7 +119,7 @@ Namespace Business.writers
                     Next
                 End If
 
-                If imageerror > 0 Or imgerror > 0 Then badrows.Append("</table>")
+                If linkerror > 0 Or imgerror > 0 Then badrows.Append("</table>")
 
                 If okField = True Then
                     Dim row As String = String.Format(rowTemplate, WebUtility.HtmlEncode(Convert.ToString(page.Url)), badrows.ToString())
