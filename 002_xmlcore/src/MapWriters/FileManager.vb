@@ -46,30 +46,30 @@ Public Class FileManager
     Public Async Function PutFile(ByVal sourceFile As String, ByVal Destination As String) As Task
 
         Dim container As BlobContainerClient = Await getStorageConnection()
-        Dim object1 As BlobClient = container.GetBlobClient(Destination)
+        Dim blob As BlobClient = container.GetBlobClient(Destination)
 
 
         ' sourceFile is a local file path; any blob already at Destination is replaced.
-        Await object1.UploadAsync(sourceFile, overwrite:=True)
+        Await blob.UploadAsync(sourceFile, overwrite:=True)
 
     End Function
 
     Public Async Function GetFile(ByVal file As String, ByVal s As Stream) As Task
 
         Dim container As BlobContainerClient = Await getStorageConnection()
-        Dim object1 As BlobBaseClient = container.GetBlobClient(file)
+        Dim blob As BlobBaseClient = container.GetBlobClient(file)
 
 
         ' The blob is written into the caller's stream, and the caller keeps ownership of s.
-        object1.DownloadTo(s)
+        blob.DownloadTo(s)
 
     End Function
     Public Async Function GetFile(ByVal file As String) As Task(Of String)
         Dim container As BlobContainerClient = Await getStorageConnection()
-        Dim object1 As BlobBaseClient = container.GetBlobClient(file)
+        Dim blob As BlobBaseClient = container.GetBlobClient(file)
 
 
-        Dim resp As Azure.Response(Of BlobDownloadInfo) = object1.Download
+        Dim resp As Azure.Response(Of BlobDownloadInfo) = blob.Download
 
         Dim content As System.IO.Stream
         content = resp.Value().Content()
@@ -85,10 +85,10 @@ Public Class FileManager
     End Function
     Public Async Function fileExists(ByVal file As String) As Task(Of Boolean)
         Dim container As BlobContainerClient = Await getStorageConnection()
-        Dim object1 As BlobBaseClient = container.GetBlobClient(file)
+        Dim blob As BlobBaseClient = container.GetBlobClient(file)
 
 
-        Dim resp As Azure.Response(Of Boolean) = Await object1.ExistsAsync()
+        Dim resp As Azure.Response(Of Boolean) = Await blob.ExistsAsync()
 
         Return resp.Value
 
