@@ -18,17 +18,17 @@ Public Class TemplateController
             ' Every caller shares this one list instance until the entry expires.
             Return CType(cache.Get(cacheKey), List(Of EmailTemplate))
         Else
-            Dim projs As List(Of EmailTemplate) = dal.getEmailTemplates
+            Dim templates As List(Of EmailTemplate) = dal.getEmailTemplates
             Dim policy As New CacheItemPolicy
             ' Absolute expiry, so template edits in the database show up within an hour.
             policy.AbsoluteExpiration = DateTime.Now.AddHours(1)
-            cache.Add(cacheKey, projs, policy)
-            Return projs
+            cache.Add(cacheKey, templates, policy)
+            Return templates
         End If
     End Function
     Public Shared Function getTemplate(ByVal TemplateID As Long) As EmailTemplate
         ' Nothing when no template has this id; throws if two share it.
-        Return (From template1 In getTemplates() Where template1.TemplateId = TemplateID Select template1).SingleOrDefault
+        Return (From template In getTemplates() Where template.TemplateId = TemplateID Select template).SingleOrDefault
     End Function
 End Class
 End Namespace
