@@ -116,7 +116,7 @@ Public Class IndexerUrlNew
 
     ''' <summary>
     ''' Parsed from _Html after Html has been assigned, and Nothing before that, so this must only
-    ''' be read once DownloadAsnc has run. A parse failure gives an empty document node, so the
+    ''' be read once DownloadAsync has run. A parse failure gives an empty document node, so the
     ''' XPath queries below find nothing instead of throwing.
     ''' </summary>
     Private ReadOnly Property HtmlDocument() As HtmlNode
@@ -124,7 +124,6 @@ Public Class IndexerUrlNew
             If isNewHtml = True Then
 
                 Dim doc As HtmlAgilityPack.HtmlDocument = New HtmlAgilityPack.HtmlDocument()
-                Dim _htmlWeb As HtmlWeb = New HtmlWeb()
 
                 Try
                     doc.LoadHtml(_Html)
@@ -198,8 +197,6 @@ Public Class IndexerUrlNew
                 newsettingsurl = newsettingsurl & path
                 Map.StartUrl = newsettingsurl
 
-                Dim url As String = XUrl.PathAndQuery
-
             Else
                 LogEvent(PageUrl, logItemState.warning, "Redirect was in an external domain.")
                 Return False
@@ -254,7 +251,7 @@ Public Class IndexerUrlNew
         If Map.obeyCanonicalUrl = True Then
 
             'is it the same domain?
-            If Helpers.isInthisSite2(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
+            If Helpers.isOnPageHost(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
                 'canonicals match good
                 If Me.PageUrlAbsolute.ToLower = strCanonicalUrl.ToLower Then
                     LogEvent(PageUrl, logItemState.information, "Canonical url matched: " & strCanonicalUrl)
@@ -281,7 +278,7 @@ Public Class IndexerUrlNew
         'canonicals not to be followed
 
         'is it the same domain?
-        If Helpers.isInthisSite2(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
+        If Helpers.isOnPageHost(Me.PageUrlAbsolute, strCanonicalUrl) = True Then
             'canonicals match good
             If Me.PageUrlAbsolute.ToLower = strCanonicalUrl.ToLower Then
                 LogEvent(PageUrl, logItemState.information, "Canonical url matched: " & strCanonicalUrl)
@@ -701,7 +698,7 @@ Public Class IndexerUrlNew
         If ReadAttributeValue(node, "content", content) = True Then
             Dim contenturl As String = parseRefresh(content)
             If Helpers.isValidUrl(contenturl) Then
-                If Helpers.isInthisSite2(Me.PageUrlAbsolute, contenturl) Then
+                If Helpers.isOnPageHost(Me.PageUrlAbsolute, contenturl) Then
                     LogEvent(PageUrl, logItemState.information, "Meta refresh url internal: " & contenturl)
                     addChildUrl(contenturl)
                 Else
@@ -975,15 +972,13 @@ Public Class IndexerUrlNew
         Return Nothing
     End Function
 
-    Private Async Function DownloadAsnc(downloadcontent As Boolean, timeOutSeconds As Integer) As Task(Of Boolean)
+    Private Async Function DownloadAsync(downloadcontent As Boolean, timeOutSeconds As Integer) As Task(Of Boolean)
 
         Try
 
-            Dim page As Http.PageResponse = Await Http.httpClientManager.getPageAsnc(PageUrlAbsolute, downloadcontent, timeOutSeconds)
+            Dim page As Http.PageResponse = Await Http.httpClientManager.getPageAsync(PageUrlAbsolute, downloadcontent, timeOutSeconds)
 
             DateModified = page.Modified
-
-            Dim x As String = DateModified
 
             Html = page.PageContent
             StatusId = page.ResponseCode
@@ -1046,7 +1041,7 @@ Public Class IndexerUrlNew
             ' are ignored.
             isHomePage = (Map.StartUrl.TrimEnd("/").ToLower = PageUrlAbsolute.TrimEnd("/").ToLower)
 
-            Await Me.DownloadAsnc(isInthisSite, timeoutSeconds)
+            Await Me.DownloadAsync(isInthisSite, timeoutSeconds)
 
 
             Select Case StatusId
@@ -1118,7 +1113,7 @@ Public Class IndexerUrlNew
 
         processModifiedDate()
 
-        Await ExtractMetaDataAync() 'make mappage object else use progress
+        Await ExtractMetaDataAsync() 'make mappage object else use progress
 
         If isNoFollow = False Then
             'download links
@@ -1136,13 +1131,13 @@ Public Class IndexerUrlNew
     ''' Contains no Await, so it completes before returning. The configured title element takes
     ''' priority over &lt;title&gt;.
     ''' </summary>
-    Private Async Function ExtractMetaDataAync() As Task
+    Private Async Function ExtractMetaDataAsync() As Task
 
         Dim x As HtmlNode = HtmlDocument.SelectSingleNode("//" & Map.PageTitleElement)
 
         If x IsNot Nothing Then
             ' If neither element is found, PageTitle keeps the HTTP response description set in
-            ' DownloadAsnc.
+            ' DownloadAsync.
             PageTitle = x.InnerText
         Else
             x = HtmlDocument.SelectSingleNode("//title")

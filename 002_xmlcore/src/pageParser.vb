@@ -37,7 +37,7 @@ Public Class pageParser
             Next
         End If
         Dim p As parsedUrl = geturl(_Url, url)
-        _pageUrlContent.canonnicalUrl = p.url
+        _pageUrlContent.canonicalUrl = p.url
     End Sub
     Public Sub javascriptCheck()
         Dim processHTML = _html.ToLower()
@@ -117,10 +117,8 @@ Public Class pageParser
 
             If Not _HtmlDocument Is Nothing Then
 
-                Dim c As New List(Of Task)
-
                 Await extracthTags()
-                Await ExtractMetaDataAync()
+                Await ExtractMetaDataAsync()
                 Await ExtractRobotsTag()
                 GetCanonicalUrl()
                 Await ExtractEmails()
@@ -189,7 +187,7 @@ Public Class pageParser
 
 
     End Function
-    Private Async Function ExtractMetaDataAync() As Task
+    Private Async Function ExtractMetaDataAsync() As Task
 
         Dim nTitle As HtmlAgilityPack.HtmlNode = _HtmlDocument.SelectSingleNode("//title")
         If Not nTitle Is Nothing Then
@@ -282,7 +280,6 @@ Public Class pageParser
 
 
                                                  If p.isValid Then
-                                                     Dim url As String = p.url.ToLower
 
 
                                                      Dim link As New htmlimage
