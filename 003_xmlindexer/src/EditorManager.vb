@@ -156,7 +156,7 @@ Public Class EditorManager
     End Function
 
 
-    Public Sub DonwloadImages(ByVal OutputFolder As String, ByVal MapSettings As MapSettings, ByVal Images As List(Of MapUrl))
+    Public Sub DownloadImages(ByVal OutputFolder As String, ByVal MapSettings As MapSettings, ByVal Images As List(Of MapUrl))
         Dim parallelOptions As New ParallelOptions()
         parallelOptions.MaxDegreeOfParallelism = 5
         Parallel.ForEach(Images, parallelOptions, Sub(Image)

@@ -95,14 +95,14 @@ Public Class ImageTests
     End Sub
 
     <Fact>
-    Public Sub DonwloadImagesWritesEachImageOfTheList()
+    Public Sub DownloadImagesWritesEachImageOfTheList()
         Using site As New TestSite
             Dim one = Png(10, 10), two = Png(20, 10)
             site.Add("/i/one.png", one, 200, "image/png")
             site.Add("/two.png", two, 200, "image/png")
             Dim images = {"/i/one.png", "/gone.png", "/two.png"}.Select(Function(u) New xml.core.Url.MapUrl With {.PageUrl = u}).ToList()
             Dim m As New EditorManager
-            m.DonwloadImages(Folder, New xml.core.Maps.MapSettings With {.StartUrl = site.Root}, images)
+            m.DownloadImages(Folder, New xml.core.Maps.MapSettings With {.StartUrl = site.Root}, images)
             Assert.Equal(one, File.ReadAllBytes(Folder & "one.png"))
             Assert.Equal(two, File.ReadAllBytes(Folder & "two.png"))
             Assert.False(File.Exists(Folder & "gone.png"))
