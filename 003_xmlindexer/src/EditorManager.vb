@@ -166,15 +166,15 @@ Public Class EditorManager
     End Sub
 
     ''' <summary>
-    ''' Filename is the URL requested. OutputFolder is the full path written, and an existing file
+    ''' ImageUrl is the URL requested. OutputFile is the full path written, and an existing file
     ''' there is overwritten. A non-success status writes nothing.
     ''' </summary>
-    Public Async Function DownloadImageAsync(ByVal OutputFolder As String, ByVal Filename As String) As Task
-        Using response As HttpResponseMessage = Await httpClient.GetAsync(Filename)
+    Public Async Function DownloadImageAsync(ByVal OutputFile As String, ByVal ImageUrl As String) As Task
+        Using response As HttpResponseMessage = Await httpClient.GetAsync(ImageUrl)
             If response.IsSuccessStatusCode Then
                 Dim stream As Stream = Await response.Content.ReadAsStreamAsync()
                 Dim memStream As MemoryStream = stream
-                Using fs As FileStream = New FileStream(OutputFolder, FileMode.Create, FileAccess.Write)
+                Using fs As FileStream = New FileStream(OutputFile, FileMode.Create, FileAccess.Write)
                     memStream.WriteTo(fs)
                 End Using
             End If
