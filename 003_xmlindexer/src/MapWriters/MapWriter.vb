@@ -27,14 +27,14 @@ Namespace MapWriters
         ''' are skipped and set no flags. _AllUrls is never cleared, so a second call on the same
         ''' instance adds the pages again.
         ''' </summary>
-        Private Sub popluateMapObjects(ByVal AllUrls As Dictionary(Of Guid, core.Url.MapUrl))
+        Private Sub populateMapObjects(ByVal AllUrls As Dictionary(Of Guid, core.Url.MapUrl))
             Dim q As List(Of core.Url.MapUrl) = (From url As core.Url.MapUrl In AllUrls.Values Where url.UrlTypeId = core.Url.UrlTypeId.HTML And (url.StatusId = 200 Or url.StatusId = 206 Or url.StatusId = 304) Select url).ToList
             For Each u As core.Url.MapUrl In q
                 Dim a As New mapWriterUrls(u)
                 For Each gc As Guid In u.ChildUrlIds
                     Dim murl As core.Url.MapUrl = Nothing
                     If AllUrls.TryGetValue(gc, murl) Then
-                        a.hasChilden = True
+                        a.hasChildren = True
                         If murl.UrlTypeId = core.Url.UrlTypeId.Image Then
                             a.hasImages = True
                         End If
@@ -70,7 +70,7 @@ Namespace MapWriters
             ' This guid tag is embedded as a comment in every XML and HTML output.
             strGuid = String.Format("<guid value=""{0}"" />", ms.SessionGuid)
             Dim di As New FileInfo(OutputFolder)
-            popluateMapObjects(Urls)
+            populateMapObjects(Urls)
             CheckCreate(OutputFolder)
             Dim strFileName As String = OutputFolder & "sitemap.xml"
             ExportMapGoogle(strFileName)
@@ -356,7 +356,7 @@ Namespace MapWriters
         ''' expanded twice and ends the recursion on cyclic links. htmlDone is never cleared between
         ''' calls.
         ''' </summary>
-        Private Sub WRiteChildHtml2(ByVal urls1 As IEnumerable(Of core.Url.MapUrl), ByVal depth As Integer)
+        Private Sub WriteChildHtml2(ByVal urls1 As IEnumerable(Of core.Url.MapUrl), ByVal depth As Integer)
             Dim format1 As String = "<li><a href=""{0}""><span class=""title"">{1}</span></a>" & vbCrLf
             sb.Append("<ul>")
             For Each u As core.Url.MapUrl In urls1
@@ -374,7 +374,7 @@ Namespace MapWriters
                     sb.Append(String.Format(format1, HtmlText(appurl), HtmlText(title)))
                     Dim muls As mapWriterUrls = _AllUrls.Find(Function(p) p.UrlId = u.UrlId)
                     If muls IsNot Nothing Then
-                        WRiteChildHtml2(muls.children, depth + 1)
+                        WriteChildHtml2(muls.children, depth + 1)
                     End If
                     sb.Append("</li>")
                 End If
@@ -390,7 +390,7 @@ Namespace MapWriters
             urls.Add(_AllUrls(0))
 
             Try
-                WRiteChildHtml2(urls, 0)
+                WriteChildHtml2(urls, 0)
                 sb.Append("<!--" & strGuid & "-->")
                 sb.Append("<!--" & strComment & "-->")
                 Dim s As String = LoadTemplate()
@@ -567,11 +567,11 @@ Namespace MapWriters
             Return WebUtility.HtmlEncode(Convert.ToString(value))
         End Function
 
-        Private Function SetItemvalue(ByVal HTML As String, ByVal PropertyName As String, ByVal PropertValue As String) As String
+        Private Function SetItemvalue(ByVal HTML As String, ByVal PropertyName As String, ByVal PropertyValue As String) As String
             ' Every "<name>" is replaced, case-insensitively. "$" in the value is doubled so the
             ' regex replacement writes it as given.
             Dim reg As New Regex("<" & PropertyName & ">", RegexOptions.IgnoreCase)
-            Return reg.Replace(HTML, PropertValue.Replace("$", "$$"))
+            Return reg.Replace(HTML, PropertyValue.Replace("$", "$$"))
         End Function
 
         ''' <summary>

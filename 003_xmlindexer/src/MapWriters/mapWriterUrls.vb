@@ -20,7 +20,7 @@ Public Class mapWriterUrls
 
     Public Property hasError As Boolean = False
     Public Property hasImages As Boolean = False
-    Public Property hasChilden As Boolean = False
+    Public Property hasChildren As Boolean = False
 
     ''' <summary>
     ''' Created per instance, so it is never Nothing after construction.
