@@ -151,9 +151,9 @@ Namespace MapWriters
                         sourceFile = File.OpenRead(StrSourceFileFullLocation)
                         ' VB arrays take an upper bound, so this holds exactly Length bytes; an
                         ' empty file gives an empty array.
-                        Dim targetBytes(sourceFile.Length - 1 + 0) As Byte
-                        sourceFile.Read(targetBytes, 0, CInt(targetBytes.Length))
-                        strmZipOutputStream.Write(targetBytes, 0, CInt(targetBytes.Length))
+                        Dim targetBytes(sourceFile.Length - 1) As Byte
+                        sourceFile.Read(targetBytes, 0, targetBytes.Length)
+                        strmZipOutputStream.Write(targetBytes, 0, targetBytes.Length)
                         sourceFile.Close()
                     End If
                 End If
