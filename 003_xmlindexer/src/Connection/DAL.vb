@@ -27,9 +27,9 @@ Namespace Connection
 
             ' The folder is shared by all users of the machine, so every account opens the same
             ' database file.
-            Dim commanAppData As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+            Dim commonAppData As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
 
-            Dim path As String = String.Format("{0}\{1}\{2}", commanAppData, "Example Software", "G-Mapper")
+            Dim path As String = String.Format("{0}\{1}\{2}", commonAppData, "Example Software", "G-Mapper")
 
             ' CreateDirectory also builds any missing parent folders.
             If Not System.IO.Directory.Exists(path) Then
