@@ -20,9 +20,7 @@ Namespace Editor.data
 
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            Dim strInstance As String = db.ExecuteScalar(cmd).ToString
-
-            Return strInstance
+            Return db.ExecuteScalar(cmd).ToString
 
         End Function
 
@@ -224,7 +222,6 @@ Namespace Editor.data
         ''' </summary>
         Friend Function xml_UpdateUrl(ByVal sessionGUId As String, ByVal Url As core.Url.MapUrl) As Boolean
 
-            Dim returnValue As Integer
             Dim sql As String
             sql = "    UPDATE  tbl_Spider_Urls SET "
             sql &= "       SessionGuid = @SessionGuid, "
@@ -261,10 +258,7 @@ Namespace Editor.data
                 db.AddInParameter(cmd, "@UrlId", DbType.String, .UrlId)
 
             End With
-            returnValue = db.ExecuteNonQuery(cmd)
-
-
-            Return returnValue
+            Return db.ExecuteNonQuery(cmd)
 
         End Function
 
