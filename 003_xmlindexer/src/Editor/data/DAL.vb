@@ -90,7 +90,7 @@ Namespace Editor.data
 
             ' Cutoff is 00:00 of the current local day. For example, at 15:30 any marking made
             ' before 00:00 today qualifies.
-            Dim yesterday As Date = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, 0, 0, 0)
+            Dim startOfToday As Date = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, 0, 0, 0)
 
             sql = "  DELETE FROM  tbl_Spider_Urls "
             sql &= "  WHERE MapId = @MapId AND StatusId = 99  AND  DateUpdated < @DateUpdated "
@@ -98,7 +98,7 @@ Namespace Editor.data
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
-            db.AddInParameter(cmd, "@DateUpdated", DbType.DateTime, yesterday)
+            db.AddInParameter(cmd, "@DateUpdated", DbType.DateTime, startOfToday)
             db.ExecuteNonQuery(cmd)
 
 
