@@ -167,7 +167,7 @@ Namespace Maps.Data
         Friend Function xml_AddMap(UserId As String, Map As xml.core.Maps.MapSettings) As Long
 
          
-            Dim strjson = AppSettings.Settings.SerialiseSettings(Map)
+            Dim settingsXml = AppSettings.Settings.SerialiseSettings(Map)
 
 
             Dim sql As String
@@ -189,7 +189,7 @@ Namespace Maps.Data
             db.AddInParameter(c, "@UserId", DbType.String, UserId.ToString)
             db.AddInParameter(c, "@MapGuid", DbType.String, key.ToString)
             db.AddInParameter(c, "@MapName", DbType.String, Map.MapName)
-            db.AddInParameter(c, "@Settings", DbType.String, strjson)
+            db.AddInParameter(c, "@Settings", DbType.String, settingsXml)
             db.AddInParameter(c, "@Root", DbType.String, Map.StartUrl)
 
             'returns the mapID
@@ -219,7 +219,7 @@ Namespace Maps.Data
         ''' </summary>
         Friend Function xml_UpdateMap(UserId As String, Map As xml.core.Maps.MapSettings) As Boolean
 
-            Dim strjson = AppSettings.Settings.SerialiseSettings(Map)
+            Dim settingsXml = AppSettings.Settings.SerialiseSettings(Map)
 
             Dim sql As String = " UPDATE tbl_Maps SET"
             sql &= "     MapName = @MapName, "
@@ -236,7 +236,7 @@ Namespace Maps.Data
             db.AddInParameter(cmd, "@MapName", DbType.String, Map.MapName)
             db.AddInParameter(cmd, "@Root", DbType.String, Map.StartUrl)
 
-            db.AddInParameter(cmd, "@Settings", DbType.String, strjson)
+            db.AddInParameter(cmd, "@Settings", DbType.String, settingsXml)
             db.AddInParameter(cmd, "@date", DbType.DateTime, DateTime.Now)
             db.AddInParameter(cmd, "@MapId", DbType.Int64, Map.MapId)
             db.AddInParameter(cmd, "@UserId", DbType.String, UserId.ToString)
