@@ -104,9 +104,9 @@ Public Class MapController
     ''' <summary>
     ''' The value is matched against the session's SessionGuid column, not a numeric id.
     ''' </summary>
-    Public Sub UpdateMapEmail2(SpiderSessionID As String, Email As String)
+    Public Sub UpdateMapEmail2(SessionGuid As String, Email As String)
         Try
-            mapDal.UpdateMapEmail(SpiderSessionID, Email)
+            mapDal.UpdateMapEmail(SessionGuid, Email)
 
         Catch ex As Exception
             Dim msg = ex.Message
