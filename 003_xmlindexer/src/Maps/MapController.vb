@@ -11,9 +11,9 @@ Public Class MapController
 
     Private mapDal As New DAL
   
-    Public Sub UpdateLastIndexed(USerId As String, MapId As Long)
+    Public Sub UpdateLastIndexed(UserId As String, MapId As Long)
 
-        mapDal.UpdateLastIndexed(USerId, MapId)
+        mapDal.UpdateLastIndexed(UserId, MapId)
 
     End Sub
 
@@ -44,9 +44,9 @@ Public Class MapController
     ''' <summary>
     ''' The row is only flagged Deleted. Returns False when no map matches this user and id.
     ''' </summary>
-    Public Function DeleteMap(USerId As String, MapId As Long) As Boolean
+    Public Function DeleteMap(UserId As String, MapId As Long) As Boolean
 
-        Return mapDal.xml_DeleteMap(USerId, MapId)
+        Return mapDal.xml_DeleteMap(UserId, MapId)
 
     End Function
 
