@@ -59,12 +59,8 @@ Public Class MapController
     Public Function GetMap(UserId As String, MapId As Long) As xml.core.Maps.MapSettings
 
 
-        Dim v As xml.core.Maps.MapSettings
-
         ' Returns Nothing when no row matches the user and map id.
-        If v Is Nothing Then v = mapDal.xml_GetMap(UserId, MapId)
-
-        Return v
+        Return mapDal.xml_GetMap(UserId, MapId)
 
     End Function
 
@@ -118,9 +114,7 @@ Public Class MapController
 
     Public Function SaveSessionToMap(UserId As String, SessionGuid As Guid) As Boolean
 
-        Dim b As Boolean = mapDal.xml_SaveMapFromSession(UserId, SessionGuid)
-
-        Return b
+        Return mapDal.xml_SaveMapFromSession(UserId, SessionGuid)
 
     End Function
 
