@@ -77,7 +77,6 @@ Public Class MapController
             mapDal.UpdateMapMessage(SpiderSessionID, message)
 
         Catch ex As Exception
-            Dim msg = ex.Message
 
         End Try
 
@@ -90,7 +89,6 @@ Public Class MapController
             mapDal.UpdateMapTitle(SpiderSessionID, Title)
 
         Catch ex As Exception
-            Dim msg = ex.Message
 
         End Try
 
@@ -105,7 +103,6 @@ Public Class MapController
             mapDal.UpdateMapEmail(SessionGuid, Email)
 
         Catch ex As Exception
-            Dim msg = ex.Message
             Throw
 
         End Try
