@@ -13,14 +13,14 @@ Namespace Pinger
 ''' </summary>
 Public Class PingController
     Public Function getPingServicesRemote() As List(Of PingUrl)
-        Dim url As String
+        Dim json As String
         Using wc As New WebClient()
             ' The body must be a JSON array of PingUrl objects. Download or parse errors reach the
             ' caller.
-            url = wc.DownloadString("https://sitemappinger.example/free/getPingServices.aspx")
+            json = wc.DownloadString("https://sitemappinger.example/free/getPingServices.aspx")
         End Using
 
-        Return JsonConvert.DeserializeObject(Of List(Of PingUrl))(url)
+        Return JsonConvert.DeserializeObject(Of List(Of PingUrl))(json)
     End Function
 
     Public Shared Function doPing(ByVal ps As xml.indexer.Pinger.PingSettings, ByVal ping As PingUrl) As PingResult
@@ -134,12 +134,12 @@ Public Class PingController
 
     Private Shared Function AddXmlToRequest(ByVal Extended As Boolean, ByVal req As HttpWebRequest, ByVal Name As String, ByVal WebsiteUrl As String, ByVal RssUrl As String) As String
         Dim sw As New StringWriter()
-        Dim writer As New XmlWriterSettings()
-        writer.Encoding = Encoding.UTF8
-        writer.Indent = True
-        writer.CloseOutput = True
+        Dim writerSettings As New XmlWriterSettings()
+        writerSettings.Encoding = Encoding.UTF8
+        writerSettings.Indent = True
+        writerSettings.CloseOutput = True
 
-        Using myXmlWriter As XmlWriter = XmlWriter.Create(req.GetRequestStream(), writer)
+        Using myXmlWriter As XmlWriter = XmlWriter.Create(req.GetRequestStream(), writerSettings)
             myXmlWriter.WriteStartDocument()
             myXmlWriter.WriteStartElement("methodCall")
             If Extended Then
