@@ -49,7 +49,7 @@ Public Class PingController
                     wrq.ContentType = "text/xml"
                     ' Writes the body straight into the request stream, so Method and ContentType
                     ' must be set before this call.
-                    Dim xmlstr As String = AddXmlToRequest(True, wrq, ps.WebsiteName, ps.WebsiteUrl, ps.PingUrlRss)
+                    AddXmlToRequest(True, wrq, ps.WebsiteName, ps.WebsiteUrl, ps.PingUrlRss)
                 Else
                     WeblogUrl = WeblogUrl.Replace("<name>", HttpUtility.UrlEncode(ps.WebsiteName))
                     WeblogUrl = WeblogUrl.Replace("<url>", HttpUtility.UrlEncode(ps.WebsiteUrl))
@@ -63,7 +63,6 @@ Public Class PingController
             ' HTTP error statuses usually surface here as a WebException and end in the Catch with
             ' code 999.
             response = wrq.GetResponse
-            Dim params As String = ""
             If Not response Is Nothing Then
                 If response.StatusCode = HttpStatusCode.OK Then
                     ' lees antwoord
@@ -90,8 +89,6 @@ Public Class PingController
                     End If
                     ' construct response message
                 Else
-                    Dim SC As String = response.StatusCode & " - " & response.StatusDescription
-                    Dim Fout = SC & vbCrLf & vbCrLf & params
                     result.responseCode = response.StatusCode
                     result.responseMessage = response.StatusDescription
                 End If
