@@ -29,10 +29,10 @@ Namespace ImageResizer
             Dim imgIn As Bitmap
             imgIn = New Bitmap(SourceFile)
             Dim ImageWidth As Integer
-            Dim ImageHeigth As Integer
+            Dim ImageHeight As Integer
             Dim iZoom As Double
             Dim ZoomWidth As Double
-            Dim ZoomHeigth As Double
+            Dim ZoomHeight As Double
             Dim imgOut As Bitmap
 
             Dim grDest As Graphics
@@ -40,20 +40,20 @@ Namespace ImageResizer
             Dim JpegQuality As Long
 
             ImageWidth = imgIn.Width
-            ImageHeigth = imgIn.Height
+            ImageHeight = imgIn.Height
 
             ' Example: 800x600 into 200x200 gives 0.25 wide and 0.333 high.
             ZoomWidth = SizeX / ImageWidth
-            ZoomHeigth = SizeY / ImageHeigth
+            ZoomHeight = SizeY / ImageHeight
 
             ' get the max zoom
 
             If ResizeToFit Then
                 ' The larger ratio (0.333, giving 267x200) covers the whole box so the overflow
                 ' can be cropped. The smaller ratio (0.25, giving 200x150) fits inside the box.
-                iZoom = If((ZoomWidth >= ZoomHeigth), ZoomWidth, ZoomHeigth)
+                iZoom = If((ZoomWidth >= ZoomHeight), ZoomWidth, ZoomHeight)
             Else
-                iZoom = If((ZoomWidth >= ZoomHeigth), ZoomHeigth, ZoomWidth)
+                iZoom = If((ZoomWidth >= ZoomHeight), ZoomHeight, ZoomWidth)
             End If
 
             If ResizeToFit = False Then
@@ -61,31 +61,31 @@ Namespace ImageResizer
                 ' image so there is no border.
                 If iZoom > 1 Then iZoom = 1
                 SizeX = ImageWidth * iZoom
-                SizeY = ImageHeigth * iZoom
+                SizeY = ImageHeight * iZoom
             End If
 
             ' Converting Double to Integer rounds to the nearest value, with halves going to the
             ' even one.
             ImageWidth = ImageWidth * iZoom
-            ImageHeigth = ImageHeigth * iZoom
+            ImageHeight = ImageHeight * iZoom
 
-            imgOut = New Bitmap(ImageWidth, ImageHeigth, PixelFormat.Format32bppArgb)
+            imgOut = New Bitmap(ImageWidth, ImageHeight, PixelFormat.Format32bppArgb)
 
             grDest = Graphics.FromImage(imgOut)
 
             Dim ImageName As String = Path.GetDirectoryName(DestinationFile) & Path.DirectorySeparatorChar & Path.GetFileNameWithoutExtension(DestinationFile)
-            Dim ImageExen As String = ".jpg"
+            Dim ImageExtension As String = ".jpg"
 
             Dim srcRect As Rectangle
             Dim destRect As Rectangle
 
-            Dim jgpEncoder As ImageCodecInfo
-            jgpEncoder = GetEncoder("image/jpeg")
+            Dim jpegEncoder As ImageCodecInfo
+            jpegEncoder = GetEncoder("image/jpeg")
             Dim myEncoderParameters As New EncoderParameters(1)
             Dim myEncoderParameter As New EncoderParameter(Encoder.Quality, 75L)
             myEncoderParameters.Param(0) = myEncoderParameter
 
-            grDest.DrawImage(imgIn, 0, 0, ImageWidth, ImageHeigth)
+            grDest.DrawImage(imgIn, 0, 0, ImageWidth, ImageHeight)
 
             Dim imgNew As New Bitmap(SizeX, SizeY, PixelFormat.Format32bppArgb)
 
@@ -103,19 +103,19 @@ Namespace ImageResizer
                 ' Half the overflow on each side centres the crop. Example: (267 - 200) / 2 =
                 ' 33.5, which rounds to 34.
                 OffSetX = (ImageWidth - SizeX) / 2
-                OffSetY = (ImageHeigth - SizeY) / 2
+                OffSetY = (ImageHeight - SizeY) / 2
 
-                srcRect = New Rectangle(ImageWidth - SizeX - OffSetX, ImageHeigth - SizeY - OffSetY, ImageWidth - OffSetX, ImageHeigth - OffSetY)
-                destRect = New Rectangle(0, 0, ImageWidth - OffSetX, ImageHeigth - OffSetY)
+                srcRect = New Rectangle(ImageWidth - SizeX - OffSetX, ImageHeight - SizeY - OffSetY, ImageWidth - OffSetX, ImageHeight - OffSetY)
+                destRect = New Rectangle(0, 0, ImageWidth - OffSetX, ImageHeight - OffSetY)
 
                 grDest.DrawImage(imgOut, destRect, srcRect, GraphicsUnit.Pixel)
 
             Else
-                grDest.DrawImage(imgIn, 0, 0, ImageWidth, ImageHeigth)
+                grDest.DrawImage(imgIn, 0, 0, ImageWidth, ImageHeight)
             End If
 
             imgIn.Dispose()
-            imgNew.Save(ImageName & ImageExen, jgpEncoder, myEncoderParameters)
+            imgNew.Save(ImageName & ImageExtension, jpegEncoder, myEncoderParameters)
             imgNew.Dispose()
             imgNew.Dispose()
             imgOut.Dispose()
