@@ -37,8 +37,6 @@ Namespace ImageResizer
 
             Dim grDest As Graphics
 
-            Dim JpegQuality As Long
-
             ImageWidth = imgIn.Width
             ImageHeight = imgIn.Height
 
