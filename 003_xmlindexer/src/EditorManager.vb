@@ -3,8 +3,6 @@
 Imports xml.indexer.Editor.data
 Imports xml.core
 Imports System.Data
-Imports xml.indexer.Crawler
-Imports xml.core.Settings
 Imports xml.core.Maps
 Imports xml.core.Url
 Imports System.Threading.Tasks

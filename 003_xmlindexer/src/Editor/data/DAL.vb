@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports Microsoft.Practices.EnterpriseLibrary.Data
-Imports xml.core.data
 
 Namespace Editor.data
 
