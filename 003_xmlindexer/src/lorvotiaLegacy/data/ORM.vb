@@ -127,7 +127,6 @@ Public Class ORM
                         ElseIf tv = GetType(Guid) And p.PropertyType = GetType(String) Then
                             p.SetValue(entity, value.ToString, Nothing)
                         Else
-                            Dim s As String = value.ToString
                             p.SetValue(entity, value, Nothing)
                         End If
                     Catch ex As Exception
@@ -174,7 +173,6 @@ Public Class ORM
                             ' throw and the property keeps its default.
                             p.SetValue(entity, Convert.ToBoolean(value.ToString), Nothing)
                         Else
-                            Dim s As String = value.ToString
                             p.SetValue(entity, value, Nothing)
                         End If
                     Catch ex As Exception
@@ -199,7 +197,6 @@ Public Class ORM
             Dim configitem As String = rd("configItem").ToString
             Dim pgetInfo As Reflection.PropertyInfo = theType.GetProperty(configitem)
             If Not pgetInfo Is Nothing Then
-                Dim dv = pgetInfo.PropertyType
                 Dim value As Object = rd("configvalue")
                 If value Is DBNull.Value Then
                     ' A null Date becomes DateTime.MinValue. Other null values leave the property
