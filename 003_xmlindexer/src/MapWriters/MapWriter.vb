@@ -356,10 +356,10 @@ Namespace MapWriters
         ''' expanded twice and ends the recursion on cyclic links. htmlDone is never cleared between
         ''' calls.
         ''' </summary>
-        Private Sub WriteChildHtml2(ByVal urls1 As IEnumerable(Of core.Url.MapUrl), ByVal depth As Integer)
+        Private Sub WriteChildHtml2(ByVal urls As IEnumerable(Of core.Url.MapUrl), ByVal depth As Integer)
             Dim format1 As String = "<li><a href=""{0}""><span class=""title"">{1}</span></a>" & vbCrLf
             sb.Append("<ul>")
-            For Each u As core.Url.MapUrl In urls1
+            For Each u As core.Url.MapUrl In urls
                 If (u.UrlTypeId = core.Url.UrlTypeId.html And Not u.isError) AndAlso (depth < 1 Or Not htmlDone.Contains(u.UrlId)) Then
                     htmlDone.Add(u.UrlId)
                     'Get Url
