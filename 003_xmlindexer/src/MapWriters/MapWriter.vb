@@ -174,7 +174,7 @@ Namespace MapWriters
             Dim fsOut As FileStream = File.Create(SourceFolder & "/sitemaps.zip")
             Dim zipStream As New ZipOutputStream(fsOut)
 
-            'Chnage to 4-gig zip file.
+            'Change to 4-gig zip file.
             zipStream.UseZip64 = UseZip64.Off
 
             Dim di As New DirectoryInfo(SourceFolder)
