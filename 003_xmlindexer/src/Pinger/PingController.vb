@@ -13,14 +13,14 @@ Namespace Pinger
 ''' </summary>
 Public Class PingController
     Public Function getPingServicesRemote() As List(Of PingUrl)
-        Dim url As String
+        Dim json As String
         Using wc As New WebClient()
             ' The body must be a JSON array of PingUrl objects. Download or parse errors reach the
             ' caller.
-            url = wc.DownloadString("https://sitemappinger.example/free/getPingServices.aspx")
+            json = wc.DownloadString("https://sitemappinger.example/free/getPingServices.aspx")
         End Using
 
-        Return JsonConvert.DeserializeObject(Of List(Of PingUrl))(url)
+        Return JsonConvert.DeserializeObject(Of List(Of PingUrl))(json)
     End Function
 
     Public Shared Function doPing(ByVal ps As xml.indexer.Pinger.PingSettings, ByVal ping As PingUrl) As PingResult
@@ -49,7 +49,7 @@ Public Class PingController
                     wrq.ContentType = "text/xml"
                     ' Writes the body straight into the request stream, so Method and ContentType
                     ' must be set before this call.
-                    Dim xmlstr As String = AddXmlToRequest(True, wrq, ps.WebsiteName, ps.WebsiteUrl, ps.PingUrlRss)
+                    AddXmlToRequest(True, wrq, ps.WebsiteName, ps.WebsiteUrl, ps.PingUrlRss)
                 Else
                     WeblogUrl = WeblogUrl.Replace("<name>", HttpUtility.UrlEncode(ps.WebsiteName))
                     WeblogUrl = WeblogUrl.Replace("<url>", HttpUtility.UrlEncode(ps.WebsiteUrl))
@@ -63,7 +63,6 @@ Public Class PingController
             ' HTTP error statuses usually surface here as a WebException and end in the Catch with
             ' code 999.
             response = wrq.GetResponse
-            Dim params As String = ""
             If Not response Is Nothing Then
                 If response.StatusCode = HttpStatusCode.OK Then
                     ' lees antwoord
@@ -90,8 +89,6 @@ Public Class PingController
                     End If
                     ' construct response message
                 Else
-                    Dim SC As String = response.StatusCode & " - " & response.StatusDescription
-                    Dim Fout = SC & vbCrLf & vbCrLf & params
                     result.responseCode = response.StatusCode
                     result.responseMessage = response.StatusDescription
                 End If
@@ -134,12 +131,12 @@ Public Class PingController
 
     Private Shared Function AddXmlToRequest(ByVal Extended As Boolean, ByVal req As HttpWebRequest, ByVal Name As String, ByVal WebsiteUrl As String, ByVal RssUrl As String) As String
         Dim sw As New StringWriter()
-        Dim writer As New XmlWriterSettings()
-        writer.Encoding = Encoding.UTF8
-        writer.Indent = True
-        writer.CloseOutput = True
+        Dim writerSettings As New XmlWriterSettings()
+        writerSettings.Encoding = Encoding.UTF8
+        writerSettings.Indent = True
+        writerSettings.CloseOutput = True
 
-        Using myXmlWriter As XmlWriter = XmlWriter.Create(req.GetRequestStream(), writer)
+        Using myXmlWriter As XmlWriter = XmlWriter.Create(req.GetRequestStream(), writerSettings)
             myXmlWriter.WriteStartDocument()
             myXmlWriter.WriteStartElement("methodCall")
             If Extended Then

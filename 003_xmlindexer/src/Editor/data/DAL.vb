@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports Microsoft.Practices.EnterpriseLibrary.Data
-Imports xml.core.data
 
 Namespace Editor.data
 
@@ -20,9 +19,7 @@ Namespace Editor.data
 
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-            Dim strInstance As String = db.ExecuteScalar(cmd).ToString
-
-            Return strInstance
+            Return db.ExecuteScalar(cmd).ToString
 
         End Function
 
@@ -92,7 +89,7 @@ Namespace Editor.data
 
             ' Cutoff is 00:00 of the current local day. For example, at 15:30 any marking made
             ' before 00:00 today qualifies.
-            Dim yesterday As Date = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, 0, 0, 0)
+            Dim startOfToday As Date = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, 0, 0, 0)
 
             sql = "  DELETE FROM  tbl_Spider_Urls "
             sql &= "  WHERE MapId = @MapId AND StatusId = 99  AND  DateUpdated < @DateUpdated "
@@ -100,7 +97,7 @@ Namespace Editor.data
             Dim db As Database = xml.indexer.Connection.DAL.CreateDatabase()
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@MapId", DbType.Int64, MapId)
-            db.AddInParameter(cmd, "@DateUpdated", DbType.DateTime, yesterday)
+            db.AddInParameter(cmd, "@DateUpdated", DbType.DateTime, startOfToday)
             db.ExecuteNonQuery(cmd)
 
 
@@ -224,7 +221,6 @@ Namespace Editor.data
         ''' </summary>
         Friend Function xml_UpdateUrl(ByVal sessionGUId As String, ByVal Url As core.Url.MapUrl) As Boolean
 
-            Dim returnValue As Integer
             Dim sql As String
             sql = "    UPDATE  tbl_Spider_Urls SET "
             sql &= "       SessionGuid = @SessionGuid, "
@@ -261,10 +257,7 @@ Namespace Editor.data
                 db.AddInParameter(cmd, "@UrlId", DbType.String, .UrlId)
 
             End With
-            returnValue = db.ExecuteNonQuery(cmd)
-
-
-            Return returnValue
+            Return db.ExecuteNonQuery(cmd)
 
         End Function
 

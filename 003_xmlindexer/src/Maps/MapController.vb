@@ -11,9 +11,9 @@ Public Class MapController
 
     Private mapDal As New DAL
   
-    Public Sub UpdateLastIndexed(USerId As String, MapId As Long)
+    Public Sub UpdateLastIndexed(UserId As String, MapId As Long)
 
-        mapDal.UpdateLastIndexed(USerId, MapId)
+        mapDal.UpdateLastIndexed(UserId, MapId)
 
     End Sub
 
@@ -44,9 +44,9 @@ Public Class MapController
     ''' <summary>
     ''' The row is only flagged Deleted. Returns False when no map matches this user and id.
     ''' </summary>
-    Public Function DeleteMap(USerId As String, MapId As Long) As Boolean
+    Public Function DeleteMap(UserId As String, MapId As Long) As Boolean
 
-        Return mapDal.xml_DeleteMap(USerId, MapId)
+        Return mapDal.xml_DeleteMap(UserId, MapId)
 
     End Function
 
@@ -59,12 +59,8 @@ Public Class MapController
     Public Function GetMap(UserId As String, MapId As Long) As xml.core.Maps.MapSettings
 
 
-        Dim v As xml.core.Maps.MapSettings
-
         ' Returns Nothing when no row matches the user and map id.
-        If v Is Nothing Then v = mapDal.xml_GetMap(UserId, MapId)
-
-        Return v
+        Return mapDal.xml_GetMap(UserId, MapId)
 
     End Function
 
@@ -81,7 +77,6 @@ Public Class MapController
             mapDal.UpdateMapMessage(SpiderSessionID, message)
 
         Catch ex As Exception
-            Dim msg = ex.Message
 
         End Try
 
@@ -94,7 +89,6 @@ Public Class MapController
             mapDal.UpdateMapTitle(SpiderSessionID, Title)
 
         Catch ex As Exception
-            Dim msg = ex.Message
 
         End Try
 
@@ -104,12 +98,11 @@ Public Class MapController
     ''' <summary>
     ''' The value is matched against the session's SessionGuid column, not a numeric id.
     ''' </summary>
-    Public Sub UpdateMapEmail2(SpiderSessionID As String, Email As String)
+    Public Sub UpdateMapEmail2(SessionGuid As String, Email As String)
         Try
-            mapDal.UpdateMapEmail(SpiderSessionID, Email)
+            mapDal.UpdateMapEmail(SessionGuid, Email)
 
         Catch ex As Exception
-            Dim msg = ex.Message
             Throw
 
         End Try
@@ -118,9 +111,7 @@ Public Class MapController
 
     Public Function SaveSessionToMap(UserId As String, SessionGuid As Guid) As Boolean
 
-        Dim b As Boolean = mapDal.xml_SaveMapFromSession(UserId, SessionGuid)
-
-        Return b
+        Return mapDal.xml_SaveMapFromSession(UserId, SessionGuid)
 
     End Function
 
