@@ -72,9 +72,9 @@ Public Class PingController
                     'bepaal de verwerking op basis van the response.
                     If ping.Type = xml.indexer.Pinger.EnumPingType.Rss Then
                         Dim Msg As String = ""
-                        Dim Error1 As Boolean = False
-                        ReadXml(result.responseContent, Msg, Error1)
-                        If Error1 Then
+                        Dim flError As Boolean = False
+                        ReadXml(result.responseContent, Msg, flError)
+                        If flError Then
                             ' 999 marks a failure reported by the service, the same code the Catch
                             ' uses.
                             result.responseCode = 999
@@ -110,7 +110,7 @@ Public Class PingController
     ''' Reads flerror and message from an XML-RPC struct reply. Input that is not XML, or a member
     ''' without a name, throws into doPing, which records 999.
     ''' </summary>
-    Private Shared Sub ReadXml(ByVal xml As String, ByRef Msg As String, ByRef Error1 As Boolean)
+    Private Shared Sub ReadXml(ByVal xml As String, ByRef Msg As String, ByRef flError As Boolean)
         Dim doc As New XmlDocument
         doc.LoadXml(xml)
         Dim nodes As XmlNodeList = doc.SelectNodes("methodResponse/params/param/value/struct/member")
@@ -121,7 +121,7 @@ Public Class PingController
                     nname = nd.SelectSingleNode("value/boolean")
                     ' XML-RPC booleans arrive as 0 or 1, and the implicit conversion turns "1"
                     ' into True.
-                    Error1 = nname.InnerText
+                    flError = nname.InnerText
                 Case "message"
                     nname = nd.SelectSingleNode("value")
                     Msg = nname.InnerText
