@@ -516,19 +516,19 @@ Public Class IndexerUrlNew
     ''' </summary>
     Private Function ProcessQueryString(Url As String, FollowQueryString As Boolean, IgnoreParameters As String) As String
 
-        Dim querysplit1 As String() = Url.Split("?")
+        Dim querysplit As String() = Url.Split("?")
 
         If FollowQueryString = False Then
 
-            url = querysplit1(0)
+            url = querysplit(0)
 
             Return Url
 
         End If
 
-        If querysplit1.GetUpperBound(0) > 0 Then
+        If querysplit.GetUpperBound(0) > 0 Then
 
-            Dim items As String() = querysplit1(1).Split("&")
+            Dim items As String() = querysplit(1).Split("&")
 
             Dim newqs As String = ""
 
@@ -552,9 +552,9 @@ Public Class IndexerUrlNew
             Next
 
             If newqs.Length > 0 Then
-                url = querysplit1(0) & "?" & newqs
+                url = querysplit(0) & "?" & newqs
             Else
-                url = querysplit1(0)
+                url = querysplit(0)
             End If
 
         End If
