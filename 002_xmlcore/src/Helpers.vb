@@ -207,7 +207,7 @@ Public Class Helpers
         Dim parentUri As New Uri(parentURl)
 
         Dim finalUri As New Uri(parentUri, _uri)
-        If finalUri.Authority.Replace("www.", "").ToLower <> parentUri.Authority.Replace("www.", "").ToLower Then Return strurl
+        If Not isOnPageHost(parentURl, finalUri.AbsoluteUri) Then Return strurl
         strurl = finalUri.PathAndQuery
 
         If strurl.Substring(0, 1) = "/" Then
